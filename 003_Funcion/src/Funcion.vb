@@ -10,7 +10,7 @@ Imports System.Net.Mail
 Partial Public Class Funcion
     Private ser As New BD.ABD
     Private sql As String
-    Private cmd As SqlCommand
+    Private cmd As New SqlCommand
     Private ds As System.Data.DataSet
     Private dr As SqlDataReader
     Private da As SqlDataAdapter
