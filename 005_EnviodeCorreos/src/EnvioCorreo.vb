@@ -141,10 +141,10 @@ Public Class EnvioCorreo
         correo.Body = BODYCORREO(sentFunction.Descripcion_Tabla("ISNULL(RTRIM(APELLIDO),'') + ' ' + ISNULL(RTRIM(NOMBRE),'') ", "CLIENTES", "CODCLIENTE", codCliente, 1), cdc, "Factura Electrónica")
         correo.Destinatario = correos
         correo.Asunto = $"Se ha emitido el comprobante con cdc {cdc}"
-        ' Any exception from Enviar is swallowed. The returned text then lacks a send result.
+        ' Enviar reports a failed send in its returned text; msjerror receives the sender's log lines.
         Try
             Dim msjerror As String = ""
-            texto &= vbCrLf & correo.Enviar(emailerconfi, msjerror)
+            texto &= vbCrLf & correo.Enviar(emailerconfi, msjerror, True)
         Catch ex As Exception
         Finally
         End Try
@@ -253,8 +253,8 @@ Public Class EnvioCorreo
         correo.Body = BODYCORREO(sentFunction.Descripcion_Tabla("ISNULL(RTRIM(APELLIDO),'') + ' ' + ISNULL(RTRIM(NOMBRE),'') ", "CLIENTES", "CODCLIENTE", codcliente, 1), cdc, "Nota de Crédito Electrónica")
         correo.Destinatario = correos
         correo.Asunto = $"Se ha emitido el comprobante con cdc {cdc}"
-        ' This Enviar call passes True instead of the message-error string used in the sales
-        ' method.
+        ' Unlike the sales method, this call passes no log string, so the sender's log lines are
+        ' discarded.
         texto &= vbCrLf & correo.Enviar(emailerconfi, True)
         final = texto
         Return final
