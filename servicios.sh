@@ -11,7 +11,7 @@ STANDIN="dotnet stubs/SqlServerStandIn/bin/SqlServerStandIn.dll"
 mkdir -p "$TRABAJO/maildir/cur" "$TRABAJO/maildir/new" "$TRABAJO/maildir/tmp"
 [ -f "$TRABAJO/documentos.json" ] || echo '{}' > "$TRABAJO/documentos.json"
 
-pg_ctlcluster 15 main start 2>/dev/null || true
+pg_ctlcluster 15 main start >/dev/null 2>&1 || true
 psql_pg() { su postgres -c "psql -qtAc \"$1\""; }
 [ "$(psql_pg "SELECT 1 FROM pg_roles WHERE rolname = 'integrador'")" = 1 ] ||
   psql_pg "CREATE ROLE integrador LOGIN SUPERUSER PASSWORD 'integrador'"

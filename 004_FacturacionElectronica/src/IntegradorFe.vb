@@ -89,7 +89,7 @@ Public Class IntegradorFe
         ' Invoke or BeginInvoke.
         Task.Run(Async Sub()
                      Try
-                         ProcesoConsulta(cts.Token)
+                         Await ProcesoConsulta(cts.Token)
                          ' cerarcotador touches a label, so it is queued on the UI thread.
                          Me.BeginInvoke(Sub() cerarcotador())
                      Catch ex As OperationCanceledException
@@ -115,7 +115,7 @@ Public Class IntegradorFe
         AgregarTextoLogEnvio(texto)
     End Sub
     'RECUPERAR COMPROBANTES SIN RESPUESTA
-    Public Async Sub ProcesoConsulta(ByVal token As CancellationToken)
+    Public Async Function ProcesoConsulta(ByVal token As CancellationToken) As Task
         ' The log header uses the server's time, not the local clock.
         Dim fechaservidor As String = funcion.ExecuteScalar("SELECT CAST(GETDATE() AS DATETIME)")
         Dim texto As String = "<<<<<<--- Inicio del Proceso de Consulta de Comprobantes (" & fechaservidor & ")--->>>>>>"
@@ -164,7 +164,7 @@ Public Class IntegradorFe
 
         texto = ""
         AgregarTextoLogConsulta(texto)
-    End Sub
+    End Function
     Public Function recuperarComprobantesPendientesDeRespuesta() As DataTable
         Try
             Return funcion.obtenercomprobantespendientesderespuesta()

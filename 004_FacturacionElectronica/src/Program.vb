@@ -1,13 +1,17 @@
 Imports System.Configuration
 
-Module Program
+Public Module Program
 
-    ''' <summary>
-    ''' Abre la ventana del integrador con los intervalos del appSettings (App.config).
-    ''' </summary>
     Sub Main()
         Application.EnableVisualStyles()
-        Application.Run(New IntegradorFe(ConfigurationManager.AppSettings("INTERVALO"), ConfigurationManager.AppSettings("INTERVALOENTRESESIONES")))
+        Application.Run(CrearVentana())
     End Sub
+
+    ''' <summary>
+    ''' La ventana del integrador con los intervalos del appSettings (App.config).
+    ''' </summary>
+    Public Function CrearVentana() As IntegradorFe
+        Return New IntegradorFe(ConfigurationManager.AppSettings("INTERVALO"), ConfigurationManager.AppSettings("INTERVALOENTRESESIONES"))
+    End Function
 
 End Module

@@ -1,0 +1,36 @@
+''' <summary>
+''' Un comprobante de cada tipo, pendiente de respuesta, de un cliente con correo, y los CDC que
+''' usa cada prueba.
+''' </summary>
+Public Module Comprobantes
+
+    Public Const CdcFactura As String = "01800000001001001000000122026121610000000011"
+    Public Const CdcNotaCredito As String = "05800000001001001000000222026121610000000022"
+    Public Const CdcRemision As String = "07800000001001001000000322026121610000000033"
+    Public Const CdcNotaEntrega As String = "07800000001001001000000422026121610000000044"
+
+    Public Sub CargarComprobantes()
+        Vaciar("SUCURSAL", "CLIENTES", "PRODUCTOS", "VENTAS", "VENTASDETALLE", "VENTASDE", "DEVOLUCION", "DEVOLUCIONDETALLE", "DEVOLUCIONDE", "REMISIONDE", "VENTASENTREGA", "VENTASENTREGADE")
+        Sql("INSERT INTO SUCURSAL (CODSUCURSAL, CODEMPRESA, NUMSUCURSAL, DESSUCURSAL) VALUES (1, 1, '001', 'CASA CENTRAL')
+             INSERT INTO CLIENTES (CODCLIENTE, CODEMPRESA, APELLIDO, NOMBRE, EMAIL, EMAIL2) VALUES (1, 1, 'PEREZ', 'JUAN', 'juan@cliente.com.py', 'no es correo')
+             INSERT INTO PRODUCTOS (CODPRODUCTO, CODEMPRESA, DESPRODUCTO) VALUES (1, 1, 'YERBA MATE')
+             INSERT INTO PRODUCTOS (CODPRODUCTO, CODEMPRESA, DESPRODUCTO) VALUES (2, 1, 'AZUCAR')
+             INSERT INTO VENTAS (CODVENTA, CODEMPRESA, CODCLIENTE, CODSUCURSAL, NUMVENTA, FECHAVENTA, TOTALGRAVADA, TOTALIVA, TOTALEXENTA) VALUES (1, 1, 1, 1, '001-001-0000001', '16/12/2026', 100000, 9091, 0)
+             INSERT INTO VENTASDETALLE (CODVENTA, CODPRODUCTO, CANTIDADVENTA) VALUES (1, 1, 3)
+             INSERT INTO VENTASDETALLE (CODVENTA, CODPRODUCTO, CANTIDADVENTA) VALUES (1, 2, 5)
+             INSERT INTO VENTASDE (CODVENTA, CDC, ENCOLADO) VALUES (1, '" & CdcFactura & "', 1)
+             INSERT INTO DEVOLUCION (CODDEVOLUCION, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, CODCLIENTE, NUMDEVOLUCION, FECHADEVOLUCION) VALUES (2, 1, 1, 1, 1, '001-001-0000002', '16/12/2026')
+             INSERT INTO DEVOLUCIONDETALLE (CODDEVOLUCION, CODPRODUCTO, CANTIDADDEVUELTA) VALUES (2, 2, 1)
+             INSERT INTO DEVOLUCIONDE (CODDEVOLUCION, CDC, ENCOLADO) VALUES (2, '" & CdcNotaCredito & "', 1)
+             INSERT INTO REMISIONDE (CODREMISION, CDC, ENCOLADO) VALUES (3, '" & CdcRemision & "', 1)
+             INSERT INTO VENTASENTREGA (CODENTREGA, NUMREMISION, CODVENTA, NROTIMBRADO, INICIOVALIDEZTIMBRADO, SERIE, CODCOMPROBANTE) VALUES (4, '001-001-0000004', 1, '12345678', '01/01/2026', 'AA', 7)
+             INSERT INTO VENTASENTREGADE (CODENTREGA, CDC, ENCOLADO) VALUES (4, '" & CdcNotaEntrega & "', 1)")
+        VaciarBuzon()
+    End Sub
+
+    ''' <summary>La respuesta del servicio para un CDC, como la guarda su reemplazo.</summary>
+    Public Function Respuesta(ByVal cdc As String, ByVal estado As String, ByVal operacion As Integer) As String
+        Return """" & cdc & """: {""estadoFactura"": """ & estado & """, ""mensaje"": ""Mensaje " & estado & """, ""operationid"": " & operacion & ", ""xml"": ""<rDE Id='" & cdc & "'/>""}"
+    End Function
+
+End Module
