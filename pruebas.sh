@@ -7,4 +7,8 @@ dotnet build FacturacionElectronica.slnx
 ./servicios.sh --nueva
 export LANG=es_PY.UTF-8 MONO_IOMAP=all
 cd bin
-xvfb-run -a mono "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" Pruebas.VB.dll Pruebas.CS.dll -noshadow
+XUNIT="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
+# One runner per assembly: Mono does not survive a second assembly after the WinForms tests.
+xvfb-run -a mono --debug "$XUNIT" Pruebas.VB.dll -noshadow
+xvfb-run -a mono --debug "$XUNIT" Pruebas.CS.dll -noshadow
+
