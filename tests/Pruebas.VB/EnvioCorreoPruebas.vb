@@ -43,6 +43,7 @@ Public Class EnvioCorreoPruebas
     <Fact>
     Public Sub P3_ElKudeDeCadaComprobanteLlevaSuEncabezadoYSusLineas()
         CargarComprobantes()
+        Array.ForEach(Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "Reporte_*.pdf"), AddressOf File.Delete)
         Sql("UPDATE VENTASDE SET XML_FIRMADO = '<rDE>factura</rDE>' UPDATE DEVOLUCIONDE SET XML_FIRMADO = '<rDE>nota</rDE>' UPDATE VENTASENTREGADE SET XML_FIRMADO = '<rDE>entrega</rDE>'")
         Dim envio As New EnvioCorreo
 
