@@ -162,7 +162,7 @@ Partial Public Class Funcion
         ser = New BD.ABD
         cnn = ser.Abrir
         sql = ""
-        sql = "declare @CodUsuario as numeric(18), @CodEmpresa as numeric(18), @CodModulo as CHAR(40) " & "set @CodUsuario = " & CodUsuario & " set @codempresa = " & CodEmpresa & " set @codmodulo  = @PCODMODULO " & "select isnull(MU.codmodulo,0) as modulo, (MU.[SELECT]) AS S, (MU.[INSERT]) AS I , (MU.[UPDATE]) AS U, (MU.[DELETE]) AS D, " & "(MU.[PRINT]) AS P, (MU.VENCIDAS) AS V, (MU.LIMITECREDITO) AS L, (MU.[DESC]) AS D,(MU.ANULAR) AS A " & "from MODULOUSUARIO MU, MODULOS M, SISTEMAS S " & "WHERE MU.CODUSUARIO = @CODUSUARIO AND MU.CODMODULO = M.CODMODULO AND S.NUMSISTEMAS = @PNUMSISTEMA AND M.CODSISTEMAS = S.CODSISTEMAS AND MU.CODEMPRESA = @CODEMPRESA AND M.DESMODULO = @CODMODULO "
+        sql = "declare @CodUsuario as numeric(18), @CodEmpresa as numeric(18), @CodModulo as CHAR(40) " & "set @CodUsuario = " & CodUsuario & " set @codempresa = " & CodEmpresa & " set @codmodulo  = @PCODMODULO " & "select isnull(MU.codmodulo,0) as modulo, (MU.[SELECT]) AS S, (MU.[INSERT]) AS I , (MU.[UPDATE]) AS U, (MU.[DELETE]) AS D, " & "(MU.[PRINT]) AS P, (MU.VENCIDAS) AS V, (MU.LIMITECREDITO) AS L, (MU.[DESC]) AS DS,(MU.ANULAR) AS A " & "from MODULOUSUARIO MU, MODULOS M, SISTEMAS S " & "WHERE MU.CODUSUARIO = @CODUSUARIO AND MU.CODMODULO = M.CODMODULO AND S.NUMSISTEMAS = @PNUMSISTEMA AND M.CODSISTEMAS = S.CODSISTEMAS AND MU.CODEMPRESA = @CODEMPRESA AND M.DESMODULO = @CODMODULO "
         Try
             cmd = New SqlClient.SqlCommand(sql, cnn)
             cmd.Parameters.AddWithValue("@PCODMODULO", If(CodModulo, ""))
@@ -170,7 +170,7 @@ Partial Public Class Funcion
             dr = cmd.ExecuteReader
             Try
                 dr.Read()
-                If dr.Item("S") = 0 And dr.Item("I") = 0 And dr.Item("U") = 0 And dr.Item("D") = 0 And dr.Item("P") = 0 And dr.Item("V") = 0 And dr.Item("L") = 0 And dr.Item("D") = 0 And dr.Item("A") = 0 Then
+                If dr.Item("S") = 0 And dr.Item("I") = 0 And dr.Item("U") = 0 And dr.Item("D") = 0 And dr.Item("P") = 0 And dr.Item("V") = 0 And dr.Item("L") = 0 And dr.Item("DS") = 0 And dr.Item("A") = 0 Then
                     Return 0
                 Else
                     Return dr.Item("modulo")

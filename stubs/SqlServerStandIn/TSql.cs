@@ -273,7 +273,9 @@ namespace SqlServerStandIn
                     {
                         tipos.TryGetValue(a.Variable, out var tipo);
                         var sql = "SELECT " + (tipo == null ? "(" + Traducir(a.Expresion) + ")" : "CAST((" + Traducir(a.Expresion) + ") AS " + tipo + ")");
-                        vars[a.Variable] = Consultar(sql).Filas.Select(f => f[0]).FirstOrDefault();
+                        var v = Consultar(sql).Filas.Select(f => f[0]).FirstOrDefault();
+                        // A CHAR variable compares as T-SQL does, without its trailing spaces.
+                        vars[a.Variable] = v is string texto && tipo != null && tipo.StartsWith("char", StringComparison.OrdinalIgnoreCase) ? texto.TrimEnd(' ') : v;
                         break;
                     }
                 case Si si:

@@ -139,9 +139,10 @@ namespace SqlServerStandIn
             w.Write((byte)0xE3); w.Write((ushort)(1 + nuevo.Length + viejo.Length)); w.Write(tipo); w.Write(nuevo); w.Write(viejo);
         }
 
-        static void Done(BinaryWriter w, byte token, ushort estado, long filas)
+        static void Done(BinaryWriter w, byte token, ushort estado, long filas, ushort orden = 0xC5)
         {
-            w.Write(token); w.Write(estado); w.Write((ushort)0xC1); w.Write(filas);
+            // orden 0xC1 (SELECT) keeps a result set's count out of the rows affected.
+            w.Write(token); w.Write(estado); w.Write(orden); w.Write(filas);
         }
 
         // ---------------------------------------------------------------- requests
@@ -209,6 +210,13 @@ namespace SqlServerStandIn
                         }
                         return enc.GetString(ms.ToArray());
                     }
+                case 0x63: case 0x23:
+                    {
+                        pos += 4 + 5;
+                        int n = BitConverter.ToInt32(d, pos); pos += 4;
+                        if (n < 0) return null;
+                        pos += n; return (tipo == 0x63 ? Encoding.Unicode : Encoding.Latin1).GetString(d, pos - n, n);
+                    }
                 case 0x6A: case 0x6C:
                     {
                         pos += 2; byte escala = d[pos++];
@@ -246,7 +254,7 @@ namespace SqlServerStandIn
                 byte done = rpc ? (byte)0xFF : (byte)0xFD;
                 foreach (var item in salida.Items)
                 {
-                    if (item is Conjunto c) { Conjunto(w, c); Done(w, done, 0x11, c.Filas.Count); }
+                    if (item is Conjunto c) { Conjunto(w, c); Done(w, done, 0x11, c.Filas.Count, 0xC1); }
                     else Done(w, done, 0x11, (long)item);
                 }
                 if (salida.Error != null)

@@ -67,29 +67,11 @@ Public Module Entorno
         Return condicion()
     End Function
 
-    ''' <summary>
-    ''' Hace la acción y responde con la respuesta el primer cuadro de mensaje que se abra. Lo
-    ''' responde otro hilo, por BeginInvoke, para no esperar detrás de los mensajes de la ventana.
-    ''' </summary>
+    ''' <summary>Hace la acción y responde con la respuesta los cuadros de mensaje que abra.</summary>
     Public Sub Responder(ByVal respuesta As DialogResult, ByVal accion As Action)
-        Dim hecho As Boolean = False
-        Dim hilo As New Thread(Sub()
-                                   While Not hecho
-                                       For Each f As Form In Application.OpenForms.Cast(Of Form).ToArray()
-                                           If f.Modal Then
-                                               f.BeginInvoke(Sub() f.DialogResult = respuesta)
-                                               Return
-                                           End If
-                                       Next
-                                       Thread.Sleep(50)
-                                   End While
-                               End Sub) With {.IsBackground = True}
-        hilo.Start()
-        Try
+        Using New Dialogos(respuesta)
             accion()
-        Finally
-            hecho = True
-        End Try
+        End Using
     End Sub
 
     Public Function Control(Of T As Windows.Forms.Control)(ByVal ventana As Form, ByVal nombre As String) As T
@@ -97,3 +79,36 @@ Public Module Entorno
     End Function
 
 End Module
+
+''' <summary>
+''' Mientras existe, responde cada cuadro de mensaje que se abra, como lo haría el usuario, y los
+''' cuenta. Responde otro hilo, por BeginInvoke, para no esperar detrás de los mensajes de la ventana.
+''' </summary>
+Public Class Dialogos
+    Implements IDisposable
+
+    Public Cantidad As Integer
+    Private hecho As Boolean
+
+    Public Sub New(Optional ByVal respuesta As DialogResult = DialogResult.OK)
+        Dim hilo As New Thread(Sub()
+                                   Dim respondido As Form = Nothing
+                                   While Not hecho
+                                       For Each f As Form In Application.OpenForms.Cast(Of Form).ToArray()
+                                           If f.Modal AndAlso f IsNot respondido Then
+                                               respondido = f
+                                               Cantidad += 1
+                                               f.BeginInvoke(Sub() f.DialogResult = respuesta)
+                                           End If
+                                       Next
+                                       Thread.Sleep(50)
+                                   End While
+                               End Sub) With {.IsBackground = True}
+        hilo.Start()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        hecho = True
+    End Sub
+
+End Class

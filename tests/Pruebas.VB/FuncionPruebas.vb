@@ -1,0 +1,194 @@
+Imports System.IO
+
+''' <summary>
+''' La librería común del ERP, como la llama otro programa: New Funcion.Funcion(), contra el esquema
+''' por el reemplazo de SQL Server, sobre datos que inserta cada prueba.
+''' </summary>
+Public Class FuncionPruebas
+    Implements IDisposable
+
+    Private ReadOnly f As New Funcion.Funcion
+    ' Cada cuadro de mensaje de la librería se responde y se cuenta.
+    Private ReadOnly d As New Dialogos
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        d.Dispose()
+    End Sub
+
+    Private Shared Sub Maestros()
+        Vaciar("SUCURSAL", "PRODUCTOS", "PRODUCTOSUCURSAL", "MONEDA", "COTIZACION", "CONFIGURACION", "COMPRAS", "COMPRASDETALLE", "VENTAS", "VENTASDETALLE", "AJUSTE", "AJUSTEDETALLE", "DEVOLUCION", "DEVOLUCIONDETALLE", "TIPOCOMPROBANTE")
+        Sql("INSERT INTO SUCURSAL (CODSUCURSAL, CODEMPRESA, NUMSUCURSAL, DESSUCURSAL) VALUES (1, 1, '001', 'CASA CENTRAL')
+             INSERT INTO SUCURSAL (CODSUCURSAL, CODEMPRESA, NUMSUCURSAL, DESSUCURSAL) VALUES (2, 1, '002', 'DEPOSITO')
+             INSERT INTO MONEDA (CODMONEDA, CODEMPRESA, NUMMONEDA, DESMONEDA, SIMBOLO, PRIORIDAD, DECIMALES) VALUES (1, 1, '1', 'GUARANIES', 'Gs', 1, 0)
+             INSERT INTO MONEDA (CODMONEDA, CODEMPRESA, NUMMONEDA, DESMONEDA, SIMBOLO, PRIORIDAD, DECIMALES) VALUES (2, 1, '2', 'DOLARES', 'US$', 0, 2)
+             INSERT INTO CONFIGURACION (CODEMPRESA, MONEDA1, MONEDA2) VALUES (1, 1, 2)
+             INSERT INTO COTIZACION (CODEMPRESA, CODMONEDA, FECHAMOVIMIENTO, FACTORVENTA, FACTORCOBRO) VALUES (1, 1, '01/12/2026', 1, 1)
+             INSERT INTO COTIZACION (CODEMPRESA, CODMONEDA, FECHAMOVIMIENTO, FACTORVENTA, FACTORCOBRO) VALUES (1, 2, '01/12/2026', 7000, 6900)
+             INSERT INTO COTIZACION (CODEMPRESA, CODMONEDA, FECHAMOVIMIENTO, FACTORVENTA, FACTORCOBRO) VALUES (1, 2, '10/12/2026', 7500, 7400)
+             INSERT INTO PRODUCTOS (CODPRODUCTO, CODEMPRESA, CODMONEDA, CODIGOBARRA, DESPRODUCTO, ULTIMOCOSTO, COSTOPP) VALUES (1, 1, 1, '7840001', 'YERBA MATE', 10000, 9000)
+             INSERT INTO PRODUCTOSUCURSAL (CODPRODUCTO, CODSUCURSAL, CANTIDAD, STOCKINICIAL, ULTIMOINVENTARIO) VALUES (1, 1, 0, 100, '01/01/2026')
+             INSERT INTO TIPOCOMPROBANTE (CODCOMPROBANTE, DESCOMPROBANTE, ELECTRONICO) VALUES (1, 'FACTURA ELECTRONICA', 1)
+             INSERT INTO TIPOCOMPROBANTE (CODCOMPROBANTE, DESCOMPROBANTE, ELECTRONICO) VALUES (2, 'FACTURA', NULL)")
+    End Sub
+
+    ''' <summary>Compras (+), ventas (-), ajustes (+ y -) y devoluciones (+) del producto 1 en la sucursal 1.</summary>
+    Private Shared Sub Movimientos()
+        Sql("INSERT INTO COMPRAS (CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODMONEDA, NUMCOMPRA, FECHACOMPRA, COTIZACION1) VALUES (1, 1, 1, 1, 'C1', '05/02/2026', 1)
+             INSERT INTO COMPRASDETALLE (CODCOMPRA, CODPRODUCTO, CANTIDADCOMPRA, COSTOUNITARIO, COSTOPROMEDIO) VALUES (1, 1, 50, 12000, 10666.66667)
+             INSERT INTO VENTAS (CODVENTA, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, NUMVENTA, FECHAVENTA, ESTADO) VALUES (1, 1, 1, 2, 'V1', '10/02/2026', 0)
+             INSERT INTO VENTASDETALLE (CODVENTA, CODPRODUCTO, CANTIDADVENTA) VALUES (1, 1, 30)
+             INSERT INTO VENTAS (CODVENTA, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, NUMVENTA, FECHAVENTA, ESTADO) VALUES (2, 1, 1, 2, 'V2', '20/02/2026', 1)
+             INSERT INTO VENTASDETALLE (CODVENTA, CODPRODUCTO, CANTIDADVENTA) VALUES (2, 1, 1000)
+             INSERT INTO AJUSTE (CODAJUSTE, CODEMPRESA, CODSUCURSAL, CODMONEDA, NUMAJUSTE, FECHAAJUSTE, TIPOAJUSTE, COTIZACION1) VALUES (1, 1, 1, 1, 'A1', '12/02/2026', 1, 1)
+             INSERT INTO AJUSTEDETALLE (CODAJUSTE, CODPRODUCTO, CANTIDADAJUSTE) VALUES (1, 1, 7)
+             INSERT INTO AJUSTE (CODAJUSTE, CODEMPRESA, CODSUCURSAL, CODMONEDA, NUMAJUSTE, FECHAAJUSTE, TIPOAJUSTE, COTIZACION1) VALUES (2, 1, 1, 1, 'A2', '15/02/2026', 0, 1)
+             INSERT INTO AJUSTEDETALLE (CODAJUSTE, CODPRODUCTO, CANTIDADAJUSTE) VALUES (2, 1, 2)
+             INSERT INTO DEVOLUCION (CODDEVOLUCION, CODEMPRESA, CODSUCURSAL, CODCLIENTE, NUMDEVOLUCION, FECHADEVOLUCION) VALUES (1, 1, 1, 1, 'D1', '01/03/2026')
+             INSERT INTO DEVOLUCIONDETALLE (CODDEVOLUCION, CODPRODUCTO, CANTIDADDEVUELTA) VALUES (1, 1, 4)")
+    End Sub
+
+    <Fact>
+    Public Sub F1_EjecutaSql()
+        Maestros()
+            Assert.Equal(1, f.ExecuteNonQuery("UPDATE PRODUCTOS SET DESPRODUCTO = 'YERBA' WHERE CODPRODUCTO = 1"))
+            Assert.Equal("YERBA", f.ExecuteScalar("SELECT DESPRODUCTO FROM PRODUCTOS WHERE CODPRODUCTO = 1"))
+            Assert.True(f.Insertar("INSERT INTO PRODUCTOS (CODPRODUCTO, CODEMPRESA, DESPRODUCTO) VALUES (2, 1, 'AZUCAR')"))
+            Dim dt = f.TraerDataTable("SELECT CODPRODUCTO, DESPRODUCTO FROM PRODUCTOS ORDER BY CODPRODUCTO")
+            Assert.Equal({"YERBA", "AZUCAR"}, dt.Rows.Cast(Of DataRow).Select(Function(r) r("DESPRODUCTO")))
+            Assert.Equal(2D, CDec(dt.Rows(1)("CODPRODUCTO")))
+            Assert.Equal(Date.Today, CDate(f.ExecuteScalar("SELECT CAST(GETDATE() AS DATETIME)")).Date)
+            Assert.Equal(0, d.Cantidad)
+
+            ' Un error se informa con un mensaje; Insertar deshace su transacción.
+            Assert.False(f.Insertar("INSERT INTO PRODUCTOS (CODPRODUCTO, CODEMPRESA, DESPRODUCTO) VALUES (3, 1, 'SAL') INSERT INTO NOEXISTE VALUES (1)"))
+            Assert.Null(Valor("SELECT DESPRODUCTO FROM PRODUCTOS WHERE CODPRODUCTO = 3"))
+            Assert.Equal("", f.ExecuteScalar("SELECT NADA FROM PRODUCTOS"))
+            Assert.Equal(1, d.Cantidad)
+    End Sub
+
+    <Fact>
+    Public Sub F1_ElIntervaloSaleDeElriVo()
+        Dim xml As New Xml.XmlDocument
+        xml.Load(Path.Combine(New Funcion.Sistema().DLLPath, "ElriVo.xml"))
+        Assert.Equal(CInt(xml.SelectSingleNode("configuration/Usuario/add[@key='INTERVALO']/@value").Value), f.obtenerIntervalo())
+    End Sub
+
+    <Fact>
+    Public Sub F2_BuscaValores()
+        Maestros()
+        Sql("UPDATE EMPRESA SET RUCCONTRIBUYENTE = '80012345-6' WHERE CODEMPRESA = 1")
+        Assert.Equal("YERBA MATE", f.Descripcion_Tabla("DESPRODUCTO", "PRODUCTOS", "CODIGOBARRA", "7840001", 1))
+        Assert.Equal(1L, f.Validar_Tabla("CODPRODUCTO", "PRODUCTOS", "CODIGOBARRA", "7840001", "1"))
+        Assert.Equal(0L, f.Validar_Tabla("CODPRODUCTO", "PRODUCTOS", "CODIGOBARRA", "no existe", "1"))
+        Assert.Equal(2L, f.Maximo("CODSUCURSAL", "SUCURSAL"))
+        Assert.Equal("80012345-6", f.GetRucEmpresa("1"))
+        Assert.Equal(10000D, f.TraeImporte("ULTIMOCOSTO", "PRODUCTOS", "CODPRODUCTO", "1", "1"))
+        ' El truco '---' deja fuera del SQL el resto de la condición.
+        Assert.Equal("9000.00000", f.Descripcion_Tabla("COSTOPP", "PRODUCTOS", "CODPRODUCTO = 1 ---", "", 0))
+    End Sub
+
+    <Fact>
+    Public Sub F3_ListasParaPantallas()
+        Maestros()
+        Assert.Equal({"001 CASA CENTRAL", "002 DEPOSITO"}, f.Sucursal(1).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("Nombre")))
+        Assert.Equal("EMPRESA", f.Empresa().Tables(0).Rows(0)("NOMBRE"))
+        Assert.True(f.ExistePrioridad("MONEDA", "CODMONEDA", 1))
+    End Sub
+
+    <Fact>
+    Public Sub F4_MonedasYCotizaciones()
+        Maestros()
+        Assert.Equal("GUARANIES", f.Moneda_Predeterminada(1).Tables(0).Rows(0)("DESMONEDA"))
+        Dim cot = f.Moneda_Cotizacion(1, 1, "05/12/2026").Tables(0).Rows(0)
+        Assert.Equal("DOLARES", cot("Desmoneda2"))
+        Assert.Equal(7000D, CDec(cot("Cotizacion2Venta")))
+        Assert.Equal(6900D, CDec(cot("Cotizacion2Compra")))
+        ' Diez dólares al último tipo de cambio, en guaraníes.
+        Assert.Equal(75000D, f.calcular_precio("10", 2, 1, "1"))
+        Assert.False(f.DecimalPrincipal(1))
+    End Sub
+
+    <Fact>
+    Public Sub F5_PeriodoContable()
+        Vaciar("CONPARAMETRO")
+        Sql("INSERT INTO CONPARAMETRO (CODEMPRESA, INICIO, FIN) VALUES (1, '01/01/2026', '31/12/2026')")
+        Assert.Equal(#1/1/2026#, CDate(f.Periodo_Fecha_Inicio(1)))
+        Assert.Equal(#12/31/2026#, CDate(f.Periodo_Fecha_Fin(1)))
+        Assert.True(f.FechaEnPeriodo("31/12/2026", 1))
+        Assert.False(f.FechaEnPeriodo("01/01/2027", 1))
+    End Sub
+
+    <Fact>
+    Public Sub F6_UsuariosSistemasYPermisos()
+        Vaciar("USUARIO", "SISTEMAS", "MODULOS", "MODULOUSUARIO")
+        Sql("INSERT INTO USUARIO (CODUSUARIO, CODEMPRESA, DESUSUARIO, PASSUSUARIO, NIVELCUENTA) VALUES (5, 1, 'ANA', 'clave', 1)")
+        Using dr = f.usuario("ANA", "clave", 1)
+            Assert.True(dr.Read())
+            Assert.Equal(5D, CDec(dr("codigo")))
+        End Using
+            Assert.True(f.InsertarSistemas(5, 1, "01", "VENTAS"))
+            Assert.True(f.SistemasExiste("VENTAS", 1))
+            Assert.False(f.SistemasExiste("COMPRAS", 1))
+            Dim sistema As Long = Valor("SELECT CODSISTEMAS FROM SISTEMAS")
+            Assert.True(f.InsertarModulo(7, sistema, "FACTURAR", 5, 1))
+            Assert.True(f.ModulosExiste(7, sistema, 1))
+            Assert.Equal(0, d.Cantidad)
+        ' Un usuario cuyo único permiso es DESC entra en la opción.
+        Sql("INSERT INTO MODULOUSUARIO (CODMODULO, CODUSUARIO, CODEMPRESA, [SELECT], [INSERT], [UPDATE], [DELETE], [PRINT], [DESC], VENCIDAS, LIMITECREDITO, ANULAR) VALUES (7, 5, 1, 0, 0, 0, 0, 0, 1, 0, 0, 0)")
+        Assert.Equal(7L, f.Entrar_OpciondeMenu(5, "FACTURAR", 1, "01"))
+        Sql("UPDATE MODULOUSUARIO SET [DESC] = 0")
+        Assert.Equal(0L, f.Entrar_OpciondeMenu(5, "FACTURAR", 1, "01"))
+    End Sub
+
+    <Fact>
+    Public Sub F7_StockDeUnProductoAUnaFecha()
+        Maestros()
+        Movimientos()
+        ' 100 iniciales + 50 comprados - 30 vendidos + 7 - 2 ajustados + 4 devueltos; la venta anulada no cuenta.
+        Assert.Equal(129D, f.StockActual(1, "001", "001", "31/12/2026", "7840001"))
+        ' Antes del 15/02 (excluida): sin el ajuste negativo ni la devolución.
+        Assert.Equal(127D, f.CalcularStockAntesFecha(1, "15/02/2026", 1, 0, 0))
+        ' Desde el 10/02 (excluida) hasta el 01/03 (incluida): 7 - 2 + 4.
+        Assert.Equal(9D, f.CalcularStockDesdeFecha(1, "10/02/2026", "01/03/2026", 1, 0, 0))
+    End Sub
+
+    <Fact>
+    Public Sub F15_AyudasDeFacturacionElectronica()
+        CargarComprobantes()
+        Maestros()
+        Dim pendientes = f.obtenercomprobantespendientesderespuesta()
+        Assert.Equal({"FACTURA 1 " & CdcFactura, "NOTACREDITO 2 " & CdcNotaCredito, "REMISION 3 " & CdcRemision, "NOTAENTREGA 4 " & CdcNotaEntrega},
+                     pendientes.Rows.Cast(Of DataRow).Select(Function(r) r("TIPOCOMPROBANTE") & " " & r("CODGIO") & " " & r("CDC")))
+        Assert.True(f.comprobarVistaPendienteRespuesta("1", "Factura"))
+        Assert.False(f.comprobarVistaPendienteRespuesta("3", "Factura"))
+        Assert.True(f.verificarelectronico(1))
+        Assert.False(f.verificarelectronico(2))
+        Assert.Equal("0180 0000 0010 0100 1000 0001 2202 6121 6100 0000 0011 ", f.cdcpartir(CdcFactura))
+        Assert.Equal("", f.cdcpartir("123"))
+        Dim qr = f.generar("https://ekuatia.set.gov.py/consultas/qr?" & CdcFactura, New Size(200, 200))
+        Using imagen = Image.FromStream(New MemoryStream(qr))
+            Assert.Equal(New Size(200, 200), imagen.Size)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub F16_FechasNumerosYTexto()
+        Assert.Equal("CIENTO VEINTE Y TRES MIL CUATROCIENTOS CINCUENTA Y SEIS ", Funcion.Funcion.NumeroaLetras(123456))
+        Assert.Equal("UN MIL QUINIENTOS CON 50/100", Funcion.Funcion.NumeroaLetras(1500.5D))
+        Assert.Equal("Setiembre", f.textomes(9))
+        Assert.Equal("12/31/2026", f.MMddyyyy("31/12/2026"))
+        Assert.True(f.IsValidEmail("juan@cliente.com.py"))
+        Assert.False(f.IsValidEmail("juan@cliente"))
+        Assert.Equal("1.234,5", f.AjusteDecimalesString(1234.567D, 1))
+    End Sub
+
+    <Fact>
+    Public Sub F19_RutasDelSistema()
+        Dim s As New Funcion.Sistema
+        Assert.Equal("Funcion.dll", s.DLLName())
+        Assert.Equal(AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar), s.DLLPath())
+        Assert.Equal(s.DLLPath() & "\", s.DLLPath(True))
+        Assert.Equal("Pruebas.VB.dll", s.AppExeName())
+    End Sub
+
+End Class
