@@ -75,6 +75,7 @@ namespace SqlServerStandIn
             }
             catch (PostgresException ex) { salida.Error = ex.MessageText; }
             catch (Exception ex) { salida.Error = ex.Message; }
+            if (salida.Error != null) Console.Error.WriteLine(salida.Error + Environment.NewLine + "    " + lote.Trim());
         }
 
         // ---------------------------------------------------------------- lexer

@@ -22,7 +22,7 @@ Public Class FuncionPruebas
              INSERT INTO MONEDA (CODMONEDA, CODEMPRESA, NUMMONEDA, DESMONEDA, SIMBOLO, PRIORIDAD, DECIMALES) VALUES (1, 1, '1', 'GUARANIES', 'Gs', 1, 0)
              INSERT INTO MONEDA (CODMONEDA, CODEMPRESA, NUMMONEDA, DESMONEDA, SIMBOLO, PRIORIDAD, DECIMALES) VALUES (2, 1, '2', 'DOLARES', 'US$', 0, 2)
              INSERT INTO CONFIGURACION (CODEMPRESA, MONEDA1, MONEDA2) VALUES (1, 1, 2)
-             INSERT INTO COTIZACION (CODEMPRESA, CODMONEDA, FECHAMOVIMIENTO, FACTORVENTA, FACTORCOBRO) VALUES (1, 1, '01/12/2026', 1, 1)
+             INSERT INTO COTIZACION (CODEMPRESA, CODMONEDA, FECHAMOVIMIENTO, FACTORVENTA, FACTORCOBRO) VALUES (1, 1, '01/01/2026', 1, 1)
              INSERT INTO COTIZACION (CODEMPRESA, CODMONEDA, FECHAMOVIMIENTO, FACTORVENTA, FACTORCOBRO) VALUES (1, 2, '01/12/2026', 7000, 6900)
              INSERT INTO COTIZACION (CODEMPRESA, CODMONEDA, FECHAMOVIMIENTO, FACTORVENTA, FACTORCOBRO) VALUES (1, 2, '10/12/2026', 7500, 7400)
              INSERT INTO PRODUCTOS (CODPRODUCTO, CODEMPRESA, CODMONEDA, CODIGOBARRA, DESPRODUCTO, ULTIMOCOSTO, COSTOPP) VALUES (1, 1, 1, '7840001', 'YERBA MATE', 10000, 9000)
@@ -150,6 +150,72 @@ Public Class FuncionPruebas
         Assert.Equal(127D, f.CalcularStockAntesFecha(1, "15/02/2026", 1, 0, 0))
         ' Desde el 10/02 (excluida) hasta el 01/03 (incluida): 7 - 2 + 4.
         Assert.Equal(9D, f.CalcularStockDesdeFecha(1, "10/02/2026", "01/03/2026", 1, 0, 0))
+    End Sub
+
+    <Fact>
+    Public Sub F8_CostoPromedioSinGrabar()
+        Maestros()
+        Sql("UPDATE PRODUCTOSUCURSAL SET COSTOPPALCIERRE = 9000
+             INSERT INTO COMPRAS (CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, CODMONEDA, NUMCOMPRA, FECHACOMPRA, COTIZACION1) VALUES (1, 1, 1, 2, 1, 'C1', '05/02/2026', 1)
+             INSERT INTO COMPRASDETALLE (CODCOMPRA, CODPRODUCTO, CANTIDADCOMPRA, COSTOUNITARIO, COSTOPROMEDIO) VALUES (1, 1, 50, 12100, 10666.66667)")
+        ' (100 x 9000 + 50 x 12100) / 150 = 10033,33, sin decimales en guaraníes.
+        Assert.Equal(10033D, f.CostoPromedio(1, "31/12/2026", 1, 0))
+        ' Antes de la compra, el costo al cierre.
+        Assert.Equal(9000D, f.CostoPromedio(1, "01/02/2026", 1, 0))
+        Assert.Equal(0D, f.CalcularCostoAnterior(1, "01/02/2026", 1, 1))
+        Assert.Equal(10666.66667D, f.CalcularCostoAnterior(1, "01/03/2026", 1, 1))
+        ' En otra moneda: por la cotización de la compra y dividido por la de la nueva.
+        Assert.Equal(10666.66667D * 1 / 7000, f.CalcularCostoAnterior(1, "01/03/2026", 2, 7000))
+        Assert.Equal(0, d.Cantidad)
+    End Sub
+
+    <Fact>
+    Public Sub F17_FiltrosDeInformes()
+        Maestros()
+        Dim desde As New TextBox With {.Text = "9"}
+        Dim hasta As New TextBox With {.Text = "10"}
+        Assert.Equal("0", f.validacion_rango_informe(desde, hasta))
+        Assert.True(f.validated_rango_informe(desde, hasta))
+        desde.Text = "11"
+        Assert.Equal("El Hasta no puede ser menor al desde. Favor Verifique....", f.validacion_rango_informe(desde, hasta))
+        Assert.Equal("", hasta.Text)
+
+        ' Rango de sucursales por número, ordenado con ceros a la izquierda.
+        desde.Text = "2" : hasta.Text = "2"
+        Dim condicion = f.armar_condiciones_informe("WHERE CODEMPRESA = 1", "NUMSUCURSAL", desde, hasta)
+        Assert.Equal({"DEPOSITO"}, f.TraerDataTable("SELECT DESSUCURSAL FROM SUCURSAL " & condicion).Rows.Cast(Of DataRow).Select(Function(r) r(0)))
+
+        ' Por código: el Tag de cada caja toma el código de la sucursal de ese número.
+        desde.Text = "002" : hasta.Text = "001"
+        f.codigo_rango(desde, "CODSUCURSAL", "SUCURSAL", "NUMSUCURSAL", "1")
+        f.codigo_rango(hasta, "CODSUCURSAL", "SUCURSAL", "NUMSUCURSAL", "1")
+        Assert.Equal("2", desde.Tag)
+        Assert.Equal("El Hasta no puede ser menor al desde. Favor Verifique....", f.validacion_rango_informe_por_COD(desde, hasta))
+    End Sub
+
+    <Fact>
+    Public Sub F18_SueldosScriptYArchivos()
+        Vaciar("SUELDOCONFIG")
+        Sql("INSERT INTO SUELDOCONFIG (CODEMPRESA, DIASLABORALES, MOVI7) VALUES (1, 26, 3)")
+        Dim sueldo = f.Sueldo(1).Rows(0)
+        Assert.Equal({8D, 26D, 3D, 0D}, {CDec(sueldo("HORASLABORALES")), CDec(sueldo("DIASLABORALES")), CDec(sueldo("SUELDO")), CDec(sueldo("IPS"))})
+
+        ' SCRIPT.SQL se ejecuta solo si el usuario lo confirma, y después se borra.
+        Dim script = Path.Combine(New Funcion.Sistema().DLLPath, "SCRIPT.SQL")
+        File.WriteAllText(script, "UPDATE SUELDOCONFIG SET HORASLABORALES = 6")
+        d.Dispose()
+        Responder(DialogResult.No, Sub() Assert.False(f.EjecutarScript()))
+        Assert.True(File.Exists(script))
+        Responder(DialogResult.Yes, Sub() Assert.True(f.EjecutarScript()))
+        Assert.False(File.Exists(script))
+        Assert.Equal(6D, CDec(Valor("SELECT HORASLABORALES FROM SUELDOCONFIG")))
+        Assert.False(f.EjecutarScript())
+
+        f.Conectar()
+        Dim log = Path.GetTempFileName()
+        f.escribirenarchivo("primera", log)
+        f.escribirenarchivo("segunda", log)
+        Assert.Equal({"primera", "segunda"}, File.ReadAllLines(log).Where(Function(l) Not l.StartsWith("_")))
     End Sub
 
     <Fact>
