@@ -392,7 +392,7 @@ namespace SqlServerStandIn
             switch (v)
             {
                 case null: return "NULL";
-                case string s: return "'" + s.Replace("'", "''") + "'";
+                case string s: return "'" + AmPm.Replace(s, "$1 $3M").Replace("'", "''") + "'";
                 case DateTime d: return "CAST('" + d.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture) + "' AS timestamp)";
                 case bool b: return b ? "1" : "0";
                 case IFormattable f:
@@ -419,7 +419,7 @@ namespace SqlServerStandIn
                     s = Literal(v);
                 }
                 else if (k.Clase == Clase.Citada) s = "\"" + k.Texto.ToLowerInvariant() + "\"";
-                else if (k.Clase == Clase.Texto) s = "'" + AmPm.Replace(k.Texto, "$1 $3M").Replace("'", "''") + "'";
+                else if (k.Clase == Clase.Texto) s = Literal(k.Texto);
                 else if (w == "ISNULL") s = "COALESCE";
                 else if ((w == "VARCHAR" || w == "NVARCHAR") && i + 2 < t.Count && t[i + 2].Mayus == "MAX") { s = "text"; i += 3; }
                 else if (w == "DATETIME" || w == "BIT" || w == "NVARCHAR" || w == "TINYINT") s = TipoPg(w);

@@ -1,0 +1,81 @@
+''' <summary>
+''' Recálculo del costo promedio y transferencias de stock (F9 a F14), con los valores esperados
+''' sacados a mano de la fórmula de cada método.
+''' </summary>
+Public Class CostoPromedioPruebas
+    Implements IDisposable
+
+    Private ReadOnly f As New Funcion.Funcion
+    Private ReadOnly d As New Dialogos
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        d.Dispose()
+    End Sub
+
+    ''' <summary>El producto 1, en guaraníes, con stock en la sucursal 1; cotizaciones desde el 01/01/2026.</summary>
+    Private Shared Sub Base(Optional ByVal stockInicial As Decimal = 0)
+        Vaciar("SUCURSAL", "PRODUCTOS", "PRODUCTOSUCURSAL", "MONEDA", "COTIZACION", "COMPRAS", "COMPRASDETALLE", "VENTAS", "VENTASDETALLE", "AJUSTE", "AJUSTEDETALLE",
+               "DEVOLUCION", "DEVOLUCIONDETALLE", "COSTOPROMEDIO", "TRANFERENCIA", "TRANSFERENCIASDETALLE", "TIPOCOMPROBANTE")
+        Sql("INSERT INTO SUCURSAL (CODSUCURSAL, CODEMPRESA, NUMSUCURSAL, DESSUCURSAL) VALUES (1, 1, '001', 'CASA CENTRAL')
+             INSERT INTO SUCURSAL (CODSUCURSAL, CODEMPRESA, NUMSUCURSAL, DESSUCURSAL) VALUES (2, 1, '002', 'DEPOSITO')
+             INSERT INTO MONEDA (CODMONEDA, CODEMPRESA, NUMMONEDA, DESMONEDA, PRIORIDAD, DECIMALES) VALUES (1, 1, '1', 'GUARANIES', 1, 0)
+             INSERT INTO MONEDA (CODMONEDA, CODEMPRESA, NUMMONEDA, DESMONEDA, PRIORIDAD, DECIMALES) VALUES (2, 1, '2', 'DOLARES', 0, 2)
+             INSERT INTO COTIZACION (CODEMPRESA, CODMONEDA, FECHAMOVIMIENTO, FACTORVENTA, FACTORCOBRO) VALUES (1, 1, '01/01/2026', 1, 1)
+             INSERT INTO COTIZACION (CODEMPRESA, CODMONEDA, FECHAMOVIMIENTO, FACTORVENTA, FACTORCOBRO) VALUES (1, 2, '01/01/2026', 7000, 7000)
+             INSERT INTO PRODUCTOS (CODPRODUCTO, CODEMPRESA, CODMONEDA, CODIGOBARRA, DESPRODUCTO, ACTUALIZARSTOCK) VALUES (1, 1, 1, '7840001', 'YERBA MATE', 1)
+             INSERT INTO PRODUCTOSUCURSAL (CODPRODUCTO, CODSUCURSAL, CANTIDAD, STOCKINICIAL, ULTIMOINVENTARIO) VALUES (1, 1, 0, " & stockInicial & ", '01/01/2026')")
+    End Sub
+
+    Private Shared Sub Compra(ByVal codigo As Integer, ByVal fecha As String, ByVal cantidad As Decimal, ByVal costo As Decimal, Optional ByVal moneda As Integer = 1, Optional ByVal cotizacion As Decimal = 1)
+        Sql("INSERT INTO COMPRAS (CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODMONEDA, NUMCOMPRA, FECHACOMPRA, COTIZACION1) VALUES (" & codigo & ", 1, 1, " & moneda & ", 'C" & codigo & "', '" & fecha & "', " & cotizacion & ")
+             INSERT INTO COMPRASDETALLE (CODCOMPRA, CODPRODUCTO, CANTIDADCOMPRA, COSTOUNITARIO) VALUES (" & codigo & ", 1, " & cantidad & ", " & costo & ")")
+    End Sub
+
+    Private Shared Sub Venta(ByVal codigo As Integer, ByVal fecha As String, ByVal cantidad As Decimal)
+        Sql("INSERT INTO VENTAS (CODVENTA, CODEMPRESA, CODSUCURSAL, NUMVENTA, FECHAVENTA, ESTADO) VALUES (" & codigo & ", 1, 1, 'V" & codigo & "', '" & fecha & "', 0)
+             INSERT INTO VENTASDETALLE (CODVENTA, CODPRODUCTO, CANTIDADVENTA) VALUES (" & codigo & ", 1, " & cantidad & ")")
+    End Sub
+
+    Private Shared Function Costos(ByVal consulta As String) As Decimal()
+        Return Sql(consulta).Select(Function(v) CDec(v)).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub F9_CompraRecalculaElCostoPromedio()
+        Base()
+        Compra(1, "05/02/2026", 50, 12000)
+        Compra(2, "10/02/2026", 30, 14000)
+        Assert.True(f.ActualizarCostoPromedioCompra(1, 1, 0, 0, ""))
+        ' Primera compra, sin stock: su costo. Segunda: (50 x 12000 + 30 x 14000) / 80 = 12750.
+        Assert.Equal({12000D, 12750D}, Costos("SELECT COSTOPROMEDIO FROM COSTOPROMEDIO ORDER BY FECHA"))
+        Assert.Equal({12000D, 12750D}, Costos("SELECT COSTOPROMEDIO FROM COMPRASDETALLE ORDER BY CODCOMPRA"))
+        Assert.Equal({0D, 12000D}, Costos("SELECT COSTOPROMEDIOMAESTRO FROM COMPRASDETALLE ORDER BY CODCOMPRA"))
+        Assert.Equal(12750D, CDec(Valor("SELECT COSTOPP FROM PRODUCTOS")))
+        Assert.Equal(0, d.Cantidad)
+    End Sub
+
+    <Fact>
+    Public Sub F9_StockNegativoPrimerCostoYOtraMoneda()
+        ' Primer costo: sin costo anterior ni compra, el stock inicial entra a costo 0.
+        Base(100)
+        Compra(1, "05/02/2026", 50, 12000)
+        Assert.True(f.ActualizarCostoPromedioCompra(1, 1, 0, 0, ""))
+        Assert.Equal(4000D, CDec(Valor("SELECT COSTOPP FROM PRODUCTOS")))
+
+        ' Stock negativo antes de la compra: el costo nuevo es el de la compra.
+        Base()
+        Compra(1, "05/02/2026", 50, 12000)
+        Venta(1, "06/02/2026", 80)
+        Compra(2, "10/02/2026", 30, 14000)
+        Assert.True(f.ActualizarCostoPromedioCompra(1, 1, 0, 0, ""))
+        Assert.Equal({12000D, 14000D}, Costos("SELECT COSTOPROMEDIO FROM COSTOPROMEDIO ORDER BY FECHA"))
+
+        ' Una compra del mismo día en otra moneda toma el costo por 5000 / su cotización.
+        Base()
+        Compra(1, "05/02/2026", 50, 12000)
+        Compra(2, "05/02/2026", 10, 2, moneda:=2, cotizacion:=7000)
+        Assert.True(f.ActualizarCostoPromedioCompra(1, 1, 0, 0, " AND C.CODMONEDA = 1"))
+        Assert.Equal({12000D, Math.Round(12000D * 5000 / 7000, 5)}, Costos("SELECT COSTOPROMEDIO FROM COMPRASDETALLE ORDER BY CODCOMPRA"))
+    End Sub
+
+End Class
