@@ -15,14 +15,17 @@ Public Class CostoPromedioPruebas
     ''' <summary>El producto 1, en guaraníes, con stock en la sucursal 1; cotizaciones desde el 01/01/2026.</summary>
     Private Shared Sub Base(Optional ByVal stockInicial As Decimal = 0)
         Vaciar("SUCURSAL", "PRODUCTOS", "PRODUCTOSUCURSAL", "MONEDA", "COTIZACION", "COMPRAS", "COMPRASDETALLE", "VENTAS", "VENTASDETALLE", "AJUSTE", "AJUSTEDETALLE",
-               "DEVOLUCION", "DEVOLUCIONDETALLE", "COSTOPROMEDIO", "TRANFERENCIA", "TRANSFERENCIASDETALLE", "TIPOCOMPROBANTE")
+               "DEVOLUCION", "DEVOLUCIONDETALLE", "COSTOPROMEDIO", "TRANFERENCIA", "TRANSFERENCIASDETALLE", "TIPOCOMPROBANTE",
+               "FAMILIA", "LINEA", "RUBRO", "PRODUCCIONPOLLO", "PRODUCCIONPOLLODETALLE")
         Sql("INSERT INTO SUCURSAL (CODSUCURSAL, CODEMPRESA, NUMSUCURSAL, DESSUCURSAL) VALUES (1, 1, '001', 'CASA CENTRAL')
              INSERT INTO SUCURSAL (CODSUCURSAL, CODEMPRESA, NUMSUCURSAL, DESSUCURSAL) VALUES (2, 1, '002', 'DEPOSITO')
              INSERT INTO MONEDA (CODMONEDA, CODEMPRESA, NUMMONEDA, DESMONEDA, PRIORIDAD, DECIMALES) VALUES (1, 1, '1', 'GUARANIES', 1, 0)
              INSERT INTO MONEDA (CODMONEDA, CODEMPRESA, NUMMONEDA, DESMONEDA, PRIORIDAD, DECIMALES) VALUES (2, 1, '2', 'DOLARES', 0, 2)
              INSERT INTO COTIZACION (CODEMPRESA, CODMONEDA, FECHAMOVIMIENTO, FACTORVENTA, FACTORCOBRO) VALUES (1, 1, '01/01/2026', 1, 1)
              INSERT INTO COTIZACION (CODEMPRESA, CODMONEDA, FECHAMOVIMIENTO, FACTORVENTA, FACTORCOBRO) VALUES (1, 2, '01/01/2026', 7000, 7000)
-             INSERT INTO PRODUCTOS (CODPRODUCTO, CODEMPRESA, CODMONEDA, CODIGOBARRA, DESPRODUCTO, ACTUALIZARSTOCK) VALUES (1, 1, 1, '7840001', 'YERBA MATE', 1)
+             INSERT INTO FAMILIA (CODFAMILIA) VALUES (1) INSERT INTO LINEA (CODLINEA) VALUES (1) INSERT INTO RUBRO (CODRUBRO) VALUES (1)
+             INSERT INTO TIPOCOMPROBANTE (CODCOMPROBANTE, DESCOMPROBANTE, NUMTIPOCOMPRO) VALUES (1, 'AJUSTE', 'AJ')
+             INSERT INTO PRODUCTOS (CODPRODUCTO, CODEMPRESA, CODMONEDA, CODFAMILIA, CODLINEA, CODRUBRO, CODIGOBARRA, DESPRODUCTO, ACTUALIZARSTOCK) VALUES (1, 1, 1, 1, 1, 1, '7840001', 'YERBA MATE', 1)
              INSERT INTO PRODUCTOSUCURSAL (CODPRODUCTO, CODSUCURSAL, CANTIDAD, STOCKINICIAL, ULTIMOINVENTARIO) VALUES (1, 1, 0, " & stockInicial & ", '01/01/2026')")
     End Sub
 
@@ -34,6 +37,15 @@ Public Class CostoPromedioPruebas
     Private Shared Sub Venta(ByVal codigo As Integer, ByVal fecha As String, ByVal cantidad As Decimal)
         Sql("INSERT INTO VENTAS (CODVENTA, CODEMPRESA, CODSUCURSAL, NUMVENTA, FECHAVENTA, ESTADO) VALUES (" & codigo & ", 1, 1, 'V" & codigo & "', '" & fecha & "', 0)
              INSERT INTO VENTASDETALLE (CODVENTA, CODPRODUCTO, CANTIDADVENTA) VALUES (" & codigo & ", 1, " & cantidad & ")")
+    End Sub
+
+    Private Shared Sub Costo(ByVal fecha As String, ByVal costo As Decimal)
+        Sql("INSERT INTO COSTOPROMEDIO (CODPRODUCTO, CODSUCURSAL, CODEMPRESA, COSTOPROMEDIO, FECHA) VALUES (1, 1, 1, " & costo & ", '" & fecha & "')")
+    End Sub
+
+    Private Shared Sub Ajuste(ByVal codigo As Integer, ByVal fecha As String, ByVal tipo As Integer, ByVal cantidad As Decimal, ByVal costo As Decimal)
+        Sql("INSERT INTO AJUSTE (CODAJUSTE, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, CODMONEDA, NUMAJUSTE, FECHAAJUSTE, TIPOAJUSTE, COTIZACION1) VALUES (" & codigo & ", 1, 1, 1, 1, 'A" & codigo & "', '" & fecha & "', " & tipo & ", 1)
+             INSERT INTO AJUSTEDETALLE (CODAJUSTE, CODPRODUCTO, CANTIDADAJUSTE, COSTOPROMEDIO) VALUES (" & codigo & ", 1, " & cantidad & ", " & costo & ")")
     End Sub
 
     Private Shared Function Costos(ByVal consulta As String) As Decimal()
@@ -76,6 +88,59 @@ Public Class CostoPromedioPruebas
         Compra(2, "05/02/2026", 10, 2, moneda:=2, cotizacion:=7000)
         Assert.True(f.ActualizarCostoPromedioCompra(1, 1, 0, 0, " AND C.CODMONEDA = 1"))
         Assert.Equal({12000D, Math.Round(12000D * 5000 / 7000, 5)}, Costos("SELECT COSTOPROMEDIO FROM COMPRASDETALLE ORDER BY CODCOMPRA"))
+    End Sub
+
+    <Fact>
+    Public Sub F10_ElCostoSeCopiaAVentasDevolucionesYTransferencias()
+        Base()
+        Costo("05/02/2026", 12000)
+        Costo("10/02/2026", 12750)
+        Venta(1, "01/02/2026", 1)
+        Venta(2, "06/02/2026", 2)
+        Sql("INSERT INTO DEVOLUCION (CODDEVOLUCION, CODEMPRESA, CODSUCURSAL, NUMDEVOLUCION, FECHADEVOLUCION) VALUES (1, 1, 1, 'D1', '11/02/2026')
+             INSERT INTO DEVOLUCIONDETALLE (CODDEVOLUCION, CODPRODUCTO, CANTIDADDEVUELTA) VALUES (1, 1, 1)
+             INSERT INTO TRANFERENCIA (CODTRANSFERENCIA, CODEMPRESA, CODSUCURSAL, SUCURSALDESTINO, FECHATRANSFERENCIA, NUMTRANSFERENCIA) VALUES (1, 1, 1, 2, '12/02/2026', 1)
+             INSERT INTO TRANSFERENCIASDETALLE (CODTRANSFERENCIA, CODPRODUCTO, CANTIDADTRANFERENCIA) VALUES (1, 1, 5)")
+
+        Assert.True(f.ActualizarCostoVenta(1, 1, "", 0, 0))
+        ' La venta anterior a todo costo toma el siguiente; la otra, el último hasta su fecha.
+        Assert.Equal({12000D, 12000D}, Costos("SELECT COSTOPROMEDIO FROM VENTASDETALLE ORDER BY CODVENTA"))
+        Assert.Equal({12000D, 12000D}, Costos("SELECT COSTOULTIMO FROM VENTASDETALLE ORDER BY CODVENTA"))
+        Assert.True(f.ActualizarCostoDevolucionVenta(1, 1, "", 0, 0))
+        Assert.Equal({12750D, 12750D}, Costos("SELECT COSTOPROMEDIO FROM DEVOLUCIONDETALLE UNION ALL SELECT COSTOULTIMO FROM DEVOLUCIONDETALLE"))
+        Assert.True(f.ActualizarCostoPromedioTransferenciasBalanceados(1, "", 0, 0))
+        Assert.Equal(12750D, CDec(Valor("SELECT COSTOPROMEDIO FROM TRANSFERENCIASDETALLE")))
+        Assert.Equal(0, d.Cantidad)
+    End Sub
+
+    <Fact>
+    Public Sub F11_CostoDeLosAjustes()
+        Base()
+        Ajuste(1, "15/06/2007", 1, 100, 8000)
+        Ajuste(2, "01/02/2026", 0, 4, 0)
+        Costo("05/02/2026", 12000)
+        Ajuste(3, "06/02/2026", 1, 10, 0)
+
+        ' Ajustes iniciales (hasta el 31/12/2007): su costo pasa al producto y al costo promedio.
+        Assert.True(f.ActualizarCostoPromedioAjusteInicial(1, 1, 0, 0, ""))
+        Assert.Equal(8000D, CDec(Valor("SELECT COSTOPP FROM PRODUCTOS")))
+        Assert.Equal({8000D}, Costos("SELECT COSTOPROMEDIO FROM COSTOPROMEDIO WHERE FECHA = CAST('15/06/2007' AS DATETIME)"))
+
+        ' Los demás toman el costo promedio hasta su fecha; el total es costo x cantidad.
+        Assert.True(f.ActualizarCostoPromedioAjustePositivoNegativo(1, 1, 0, 0, ""))
+        Assert.Equal({8000D, 12000D}, Costos("SELECT COSTOPROMEDIO FROM AJUSTEDETALLE WHERE CODAJUSTE > 1 ORDER BY CODAJUSTE"))
+        Assert.Equal({32000D, 120000D}, Costos("SELECT TOTALCOSTOAJUSTE FROM AJUSTE WHERE CODAJUSTE > 1 ORDER BY CODAJUSTE"))
+
+        ' Un ajuste de una producción de pollos toma el costo de esa producción.
+        Sql("INSERT INTO PRODUCCIONPOLLO (CODPRODUCCION, CODEMPRESA, CODSUCURSAL, CODMONEDA, FECHAINICIO, COTIZACION1) VALUES (1, 1, 1, 1, '06/02/2026', 1)
+             INSERT INTO PRODUCCIONPOLLODETALLE (CODPRODUCCION, CODPRODUCTO, LINEANUMERO, COSTO, CODAJUSTE) VALUES (1, 1, 100, 13000, 3)")
+        Assert.True(f.ActualizarCostoPromedioAjustes(1, "", 0))
+        Assert.Equal(13000D, CDec(Valor("SELECT COSTOPROMEDIO FROM AJUSTEDETALLE WHERE CODAJUSTE = 3")))
+        Assert.Equal(130000D, CDec(Valor("SELECT TOTALCOSTOAJUSTE FROM AJUSTE WHERE CODAJUSTE = 3")))
+
+        Assert.True(f.EliminarCostoPromedio(1, " AND FECHA > CAST('01/01/2026' AS DATETIME)"))
+        Assert.Equal({8000D}, Costos("SELECT COSTOPROMEDIO FROM COSTOPROMEDIO"))
+        Assert.Equal(0, d.Cantidad)
     End Sub
 
 End Class
