@@ -16,7 +16,9 @@ Public Class CostoPromedioPruebas
     Private Shared Sub Base(Optional ByVal stockInicial As Decimal = 0)
         Vaciar("SUCURSAL", "PRODUCTOS", "PRODUCTOSUCURSAL", "MONEDA", "COTIZACION", "COMPRAS", "COMPRASDETALLE", "VENTAS", "VENTASDETALLE", "AJUSTE", "AJUSTEDETALLE",
                "DEVOLUCION", "DEVOLUCIONDETALLE", "COSTOPROMEDIO", "TRANFERENCIA", "TRANSFERENCIASDETALLE", "TIPOCOMPROBANTE",
-               "FAMILIA", "LINEA", "RUBRO", "PRODUCCIONPOLLO", "PRODUCCIONPOLLODETALLE")
+               "FAMILIA", "LINEA", "RUBRO", "PRODUCCIONPOLLO", "PRODUCCIONPOLLODETALLE",
+               "ORDENPRODUCCION", "ORDENPRODUCCIONDETALLE", "ORDENPRODUCCIONMATERIAPRIMA", "PRODUCCIONINGRESOPRODUCTO", "PRODUCCIONINGRESOPRODUCTODET",
+               "ORDENPRODUCCIONDERIVADO", "ORDENPRODUCCIONDERIVADODETALLE", "ORDENPRODUCCIONDERIVADOMATERIAPRIMA", "PRODUCCIONDERIVADOINGRESOPRODUCTO", "PRODUCCIONDERIVADOINGRESOPRODUCTODET")
         Sql("INSERT INTO SUCURSAL (CODSUCURSAL, CODEMPRESA, NUMSUCURSAL, DESSUCURSAL) VALUES (1, 1, '001', 'CASA CENTRAL')
              INSERT INTO SUCURSAL (CODSUCURSAL, CODEMPRESA, NUMSUCURSAL, DESSUCURSAL) VALUES (2, 1, '002', 'DEPOSITO')
              INSERT INTO MONEDA (CODMONEDA, CODEMPRESA, NUMMONEDA, DESMONEDA, PRIORIDAD, DECIMALES) VALUES (1, 1, '1', 'GUARANIES', 1, 0)
@@ -141,6 +143,61 @@ Public Class CostoPromedioPruebas
         Assert.True(f.EliminarCostoPromedio(1, " AND FECHA > CAST('01/01/2026' AS DATETIME)"))
         Assert.Equal({8000D}, Costos("SELECT COSTOPROMEDIO FROM COSTOPROMEDIO"))
         Assert.Equal(0, d.Cantidad)
+    End Sub
+
+    ''' <summary>Orden 1 del 05/02: 10 del producto 1 con 4 del insumo 2 (costo promedio 500) y 10 del 3 (sin stock, COSTOPP 300).</summary>
+    Private Shared Sub Produccion(ByVal derivado As String)
+        Sql("INSERT INTO PRODUCTOS (CODPRODUCTO, CODEMPRESA, CODMONEDA, CODIGOBARRA, DESPRODUCTO, ACTUALIZARSTOCK) VALUES (2, 1, 1, '7840002', 'HARINA', 1)
+             INSERT INTO PRODUCTOS (CODPRODUCTO, CODEMPRESA, CODMONEDA, CODIGOBARRA, DESPRODUCTO, ACTUALIZARSTOCK, COSTOPP) VALUES (3, 1, 1, '7840003', 'AGUA', 0, 300)
+             INSERT INTO COSTOPROMEDIO (CODPRODUCTO, CODSUCURSAL, CODEMPRESA, COSTOPROMEDIO, FECHA) VALUES (2, 1, 1, 500, '01/02/2026')
+             INSERT INTO ORDENPRODUCCION" & derivado & " (CODORDENPRODUCCION, CODEMPRESA, CODSUCURSAL, CODMONEDA, FECHAOP, COTIZACION1) VALUES (1, 1, 1, 1, '05/02/2026', 1)
+             INSERT INTO ORDENPRODUCCION" & derivado & "DETALLE (CODORDENPRODUCCION, CODPRODUCTO, CANTIDAD) VALUES (1, 1, 10)
+             INSERT INTO ORDENPRODUCCION" & derivado & "MATERIAPRIMA (CODORDENPRODUCCION, CODPRODUCTO, CODPRODUCTOMATERIAPRIMA, CODSUCURSAL, CANTIDAD) VALUES (1, 1, 2, 1, 4)
+             INSERT INTO ORDENPRODUCCION" & derivado & "MATERIAPRIMA (CODORDENPRODUCCION, CODPRODUCTO, CODPRODUCTOMATERIAPRIMA, CODSUCURSAL, CANTIDAD) VALUES (1, 1, 3, 1, 10)
+             INSERT INTO PRODUCCION" & derivado & "INGRESOPRODUCTO (CODINGRESOPROTER, CODSUCURSAL, CODMONEDA, FECHACOMPROBANTE, COTIZACION1) VALUES (1, 1, 1, '05/02/2026', 1)
+             INSERT INTO PRODUCCION" & derivado & "INGRESOPRODUCTODET (CODINGRESOPROTER, CODORDENPRODUCCION, CODPRODUCTO, CANTIDAD) VALUES (1, 1, 1, 10)")
+    End Sub
+
+    <Fact>
+    Public Sub F12_OrdenesEIngresosDeProduccion()
+        For Each derivado In {"", "DERIVADO"}
+            Base()
+            Produccion(derivado)
+            If derivado = "" Then
+                Assert.True(f.ActualizarCostoPromedioOrdenProduccion(1, 1, ""))
+            Else
+                Assert.True(f.ActualizarCostoPromedioOrdenProduccionDerivado(1, 1, ""))
+            End If
+            ' Insumos a su costo; el producto, (4 x 500 + 10 x 300) / 10 = 500, también en su ingreso.
+            Assert.Equal({500D, 300D}, Costos("SELECT COSTO FROM ORDENPRODUCCION" & derivado & "MATERIAPRIMA ORDER BY CODPRODUCTOMATERIAPRIMA"))
+            Assert.Equal(500D, CDec(Valor("SELECT COSTO FROM ORDENPRODUCCION" & derivado & "DETALLE")))
+            Assert.Equal(500D, CDec(Valor("SELECT COSTO FROM PRODUCCION" & derivado & "INGRESOPRODUCTODET")))
+
+            ' Con 20 en stock a 800 antes del ingreso: (20 x 800 + 10 x 500) / 30 = 700.
+            Costo("01/02/2026", 800)
+            Sql("UPDATE PRODUCTOSUCURSAL SET STOCKINICIAL = 20")
+            If derivado = "" Then
+                Assert.True(f.ActualizarCostoPromedioIngresoProduccion(1, 1, "", 0, 0))
+            Else
+                Assert.True(f.ActualizarCostoPromedioIngresoProduccionDerivado(1, 1, "", 0, 0))
+            End If
+            Assert.Equal(700D, CDec(Valor("SELECT COSTOPP FROM PRODUCTOS WHERE CODPRODUCTO = 1")))
+            Assert.Equal({800D, 700D}, Costos("SELECT COSTOPROMEDIO FROM COSTOPROMEDIO WHERE CODPRODUCTO = 1 ORDER BY FECHA"))
+        Next
+        Assert.Equal(0, d.Cantidad)
+    End Sub
+
+    <Fact>
+    Public Sub F12_UnIngresoConStockNegativoAvisaYTomaSuCosto()
+        Base()
+        Produccion("")
+        Venta(1, "02/02/2026", 5)
+        Sql("UPDATE PRODUCCIONINGRESOPRODUCTODET SET COSTO = 650")
+        Assert.True(f.ActualizarCostoPromedioIngresoProduccion(1, 1, "", 0, 0))
+        Assert.Equal(1, d.Cantidad)
+        Assert.Equal(650D, CDec(Valor("SELECT COSTOPP FROM PRODUCTOS WHERE CODPRODUCTO = 1")))
+        ' Primer costo del producto: también queda al primero del mes.
+        Assert.Equal({650D, 650D}, Costos("SELECT COSTOPROMEDIO FROM COSTOPROMEDIO WHERE CODPRODUCTO = 1 ORDER BY FECHA"))
     End Sub
 
 End Class
