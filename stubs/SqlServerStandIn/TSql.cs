@@ -299,14 +299,14 @@ namespace SqlServerStandIn
                         }
                     }
                     break;
-                case Simple x: Simple(x.Tokens); break;
+                case Simple x: CorrerSimple(x.Tokens); break;
             }
         }
 
         bool Cierto(List<Token> condicion) =>
             Convert.ToInt32(Consultar("SELECT CASE WHEN " + Traducir(condicion) + " THEN 1 ELSE 0 END").Filas[0][0]) == 1;
 
-        void Simple(List<Token> t)
+        void CorrerSimple(List<Token> t)
         {
             // SELECT @a = x, @b = y FROM ...: the variables take the values of the last row.
             if (t[0].Mayus == "SELECT" && t.Count > 2 && t[1].Clase == Clase.Variable && t[2].Texto == "=")

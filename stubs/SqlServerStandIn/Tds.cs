@@ -254,7 +254,7 @@ namespace SqlServerStandIn
                 byte done = rpc ? (byte)0xFF : (byte)0xFD;
                 foreach (var item in salida.Items)
                 {
-                    if (item is Conjunto c) { Conjunto(w, c); Done(w, done, 0x11, c.Filas.Count, 0xC1); }
+                    if (item is Conjunto c) { EscribirConjunto(w, c); Done(w, done, 0x11, c.Filas.Count, 0xC1); }
                     else Done(w, done, 0x11, (long)item);
                 }
                 if (salida.Error != null)
@@ -271,7 +271,7 @@ namespace SqlServerStandIn
         }
 
         // ---------------------------------------------------------------- results
-        static void Conjunto(BinaryWriter w, Conjunto c)
+        static void EscribirConjunto(BinaryWriter w, Conjunto c)
         {
             // Numbers keep their declared scale; computed ones take the largest scale in the column.
             foreach (var (col, i) in c.Columnas.Select((col, i) => (col, i)))

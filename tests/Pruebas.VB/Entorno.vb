@@ -45,7 +45,6 @@ Public Module Entorno
         File.WriteAllText(Path.Combine(Trabajo, "documentos.json"), json)
     End Sub
 
-
     Public Sub VaciarBuzon()
         For Each f In Directory.GetFiles(Path.Combine(Trabajo, "maildir", "new"))
             File.Delete(f)
