@@ -9,6 +9,7 @@ export LANG=es_PY.UTF-8 MONO_IOMAP=all
 cd bin
 XUNIT="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 # One runner per assembly: Mono does not survive a second assembly after the WinForms tests.
-xvfb-run -a mono --debug "$XUNIT" Pruebas.VB.dll -noshadow
-xvfb-run -a mono --debug "$XUNIT" Pruebas.CS.dll -noshadow
+# Each runner is bounded, so that a hang ends the run with a failure.
+timeout -k 30 600 xvfb-run -a mono --debug "$XUNIT" Pruebas.VB.dll -noshadow
+timeout -k 30 600 xvfb-run -a mono --debug "$XUNIT" Pruebas.CS.dll -noshadow
 

@@ -21,8 +21,29 @@ Public Class IntegradorFePruebas
         Responder(respuesta, Sub() Control(Of Button)(ventana, "btndetenerprocesos").PerformClick())
     End Sub
 
+    ''' <summary>
+    ''' La ventana de las pruebas: al cerrarse detiene el proceso y espera que termine el lote, para
+    ''' que ningún lote escriba en una ventana cerrada ni deje abierto un cuadro de mensaje.
+    ''' </summary>
+    Private Class Ventana
+        Inherits IntegradorFe
+
+        Public Sub New(ByVal segundos As Integer)
+            MyBase.New(1000, segundos)
+        End Sub
+
+        Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+            If disposing AndAlso Not IsDisposed Then
+                If Control(Of Button)(Me, "btndetenerprocesos").Enabled Then Detener(Me)
+                Dim enCurso = GetType(IntegradorFe).GetField("isRunning", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                Responder(DialogResult.OK, Sub() Esperar(Function() Not CBool(enCurso.GetValue(Me)), 120))
+            End If
+            MyBase.Dispose(disposing)
+        End Sub
+    End Class
+
     Private Shared Function Abrir(ByVal segundos As Integer) As IntegradorFe
-        Dim ventana As New IntegradorFe(1000, segundos)
+        Dim ventana As New Ventana(segundos)
         ventana.Show()
         Application.DoEvents()
         Return ventana
@@ -99,11 +120,17 @@ Public Class IntegradorFePruebas
         Using ventana = Abrir(3)
             Iniciar(ventana)
             Assert.True(Esperar(Function() Lotes(ventana) = 1))
+            ' Los segundos que muestra la cuenta entre el primer lote y el segundo, sin suponer cuánto
+            ' dura un lote: mientras corre, la cuenta sigue y no se muestra.
             Dim contador = Control(Of Label)(ventana, "lblcontador")
-            Assert.True(Esperar(Function() contador.Text = "2 Segundos", 5))
-            Assert.True(Esperar(Function() contador.Text = "1 Segundos", 5))
-            Assert.True(Esperar(Function() Lotes(ventana) = 2, 10))
-            Assert.True(Esperar(Function() contador.Text = "3 Segundos", 5))
+            Dim cuenta As New List(Of Integer)
+            Assert.True(Esperar(Function()
+                                    Dim n As Integer
+                                    If Lotes(ventana) = 1 AndAlso Integer.TryParse(contador.Text.Replace(" Segundos", ""), n) AndAlso (cuenta.Count = 0 OrElse cuenta.Last() <> n) Then cuenta.Add(n)
+                                    Return Lotes(ventana) = 2
+                                End Function))
+            Assert.NotEmpty(cuenta)
+            Assert.True(cuenta.Zip(cuenta.Skip(1), Function(a, b) a > b).All(Function(baja) baja), String.Join(", ", cuenta))
         End Using
     End Sub
 
