@@ -273,7 +273,7 @@ namespace SqlServerStandIn
                 case Asignar a:
                     {
                         tipos.TryGetValue(a.Variable, out var tipo);
-                        var sql = "SELECT " + (tipo == null ? "(" + Traducir(a.Expresion) + ")" : "CAST((" + Traducir(a.Expresion) + ") AS " + tipo + ")");
+                        var sql = "SELECT " + (tipo == null ? "(" + Traducir(a.Expresion) + ")" : "CAST((" + (tipo == "timestamp" ? Fecha(a.Expresion) : Traducir(a.Expresion)) + ") AS " + tipo + ")");
                         var v = Consultar(sql).Filas.Select(f => f[0]).FirstOrDefault();
                         // A CHAR variable compares as T-SQL does, without its trailing spaces.
                         vars[a.Variable] = v is string texto && tipo != null && tipo.StartsWith("char", StringComparison.OrdinalIgnoreCase) ? texto.TrimEnd(' ') : v;
@@ -356,7 +356,8 @@ namespace SqlServerStandIn
                 c.Columnas.Add(new Columna
                 {
                     Nombre = n == "?column?" ? "" : nombres.TryGetValue(n, out var o) ? o : n.ToUpperInvariant(),
-                    Tipo = rd.GetFieldType(i),
+                    // A date goes back as a date, as DATE does in SQL Server.
+                    Tipo = rd.GetFieldType(i) == typeof(DateOnly) ? typeof(DateTime) : rd.GetFieldType(i),
                     Escala = esquema[i].NumericScale ?? -1
                 });
             }
@@ -364,7 +365,9 @@ namespace SqlServerStandIn
             {
                 var fila = new object[rd.FieldCount];
                 rd.GetValues(fila);
-                for (int i = 0; i < fila.Length; i++) if (fila[i] is DBNull) fila[i] = null;
+                for (int i = 0; i < fila.Length; i++)
+                    if (fila[i] is DBNull) fila[i] = null;
+                    else if (fila[i] is DateOnly fecha) fila[i] = fecha.ToDateTime(TimeOnly.MinValue);
                 c.Filas.Add(fila);
             }
             return c;
@@ -428,7 +431,8 @@ namespace SqlServerStandIn
                 {
                     // CAST(x AS type): only the type needs translating.
                     var args = Argumentos(t, ref i, "AS");
-                    s = "CAST(" + Traducir(args[0]) + " AS " + TipoPg(string.Concat(args[1].Select(a => a.Texto))) + ")";
+                    string tipo = TipoPg(string.Concat(args[1].Select(a => a.Texto)));
+                    s = "CAST(" + (tipo == "timestamp" ? Fecha(args[0]) : Traducir(args[0])) + " AS " + tipo + ")";
                 }
                 else if (w == "CONVERT")
                 {
@@ -444,6 +448,13 @@ namespace SqlServerStandIn
                 sb.Append(s).Append(' ');
             }
             return sb.ToString();
+        }
+
+        /// <summary>An expression read as a date: T-SQL reads an empty string, literal or variable, as 01/01/1900.</summary>
+        string Fecha(List<Token> t)
+        {
+            object v = t.Count != 1 ? null : t[0].Clase == Clase.Texto ? t[0].Texto : t[0].Clase == Clase.Variable ? vars.GetValueOrDefault(t[0].Texto) : null;
+            return v is string texto && texto.Trim() == "" ? "'1900-01-01'" : Traducir(t);
         }
 
         /// <summary>Splits the parenthesised arguments of a call at top-level separators; i ends on the ')'.</summary>

@@ -133,6 +133,11 @@ Public Class FuncionPruebas
             Assert.True(f.InsertarModulo(7, sistema, "FACTURAR", 5, 1))
             Assert.True(f.ModulosExiste(7, sistema, 1))
             Assert.Equal(0, d.Cantidad)
+        Sql("UPDATE SISTEMAS SET FECHAACTUALIZACION = '15/11/2026 10:30'")
+        Using dr = f.FechaSistema(sistema, 1)
+            Assert.True(dr.Read())
+            Assert.Equal(Of Object)(#11/15/2026#, dr("FECHA"))
+        End Using
         ' Un usuario cuyo único permiso es DESC entra en la opción.
         Sql("INSERT INTO MODULOUSUARIO (CODMODULO, CODUSUARIO, CODEMPRESA, [SELECT], [INSERT], [UPDATE], [DELETE], [PRINT], [DESC], VENCIDAS, LIMITECREDITO, ANULAR) VALUES (7, 5, 1, 0, 0, 0, 0, 0, 1, 0, 0, 0)")
         Assert.Equal(7L, f.Entrar_OpciondeMenu(5, "FACTURAR", 1, "01"))
@@ -150,6 +155,9 @@ Public Class FuncionPruebas
         Assert.Equal(127D, f.CalcularStockAntesFecha(1, "15/02/2026", 1, 0, 0))
         ' Desde el 10/02 (excluida) hasta el 01/03 (incluida): 7 - 2 + 4.
         Assert.Equal(9D, f.CalcularStockDesdeFecha(1, "10/02/2026", "01/03/2026", 1, 0, 0))
+        ' Sin fechas: hasta el 01/01/1900, sin movimientos.
+        Assert.Equal(100D, f.CalcularStockDesdeFecha(1, "", "", 1, 0, 0))
+        Assert.Equal(0, d.Cantidad)
     End Sub
 
     <Fact>
@@ -162,6 +170,7 @@ Public Class FuncionPruebas
         Assert.Equal(10033D, f.CostoPromedio(1, "31/12/2026", 1, 0))
         ' Antes de la compra, el costo al cierre.
         Assert.Equal(9000D, f.CostoPromedio(1, "01/02/2026", 1, 0))
+        Assert.Equal(9000D, f.CostoPromedio(1, "", 1, 0))
         Assert.Equal(0D, f.CalcularCostoAnterior(1, "01/02/2026", 1, 1))
         Assert.Equal(10666.66667D, f.CalcularCostoAnterior(1, "01/03/2026", 1, 1))
         ' En otra moneda: por la cotización de la compra y dividido por la de la nueva.
