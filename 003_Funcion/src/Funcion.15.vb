@@ -226,7 +226,7 @@ Partial Public Class Funcion
         row("Codigo") = "0"
         dt.Rows.Add(row)
         dt.DefaultView.Sort = "Codigo"
-        dt = dt.DefaultView.Table.Copy
+        dt = dt.DefaultView.ToTable
         Me.ds.Tables.Add(dt.Copy)
         Me.ser.Cerrar(Me.cnn)
         Return Me.ds
@@ -249,7 +249,7 @@ Partial Public Class Funcion
         row("Codigo") = "0"
         dt.Rows.Add(row)
         dt.DefaultView.Sort = "Codigo"
-        dt = dt.DefaultView.Table.Copy
+        dt = dt.DefaultView.ToTable
         Me.ds.Tables.Add(dt.Copy)
         Me.ser.Cerrar(Me.cnn)
         Return Me.ds
@@ -302,7 +302,7 @@ ELSE
         row("Codigo") = "0"
         dt.Rows.Add(row)
         dt.DefaultView.Sort = "Codigo"
-        dt = dt.DefaultView.Table.Copy
+        dt = dt.DefaultView.ToTable
         Me.ds.Tables.Add(dt.Copy)
         Me.ser.Cerrar(Me.cnn)
         Return Me.ds

@@ -137,7 +137,7 @@ Partial Public Class Funcion
 " AND D.CODDEVOLUCION = DD.CODDEVOLUCION AND D.CODCOMPROBANTE = T. CODCOMPROBANTE  " &
 " AND DD.CODPRODUCTO = PS.CODPRODUCTO " &
 " AND CAST(CONVERT(CHAR(10), D.FECHADEVOLUCION,103) AS DATETIME) >= CAST(CONVERT(CHAR(10), PS.ULTIMOINVENTARIO,103) AS DATETIME) " &
-" AND CAST(CONVERT(CHAR(10), D.FECHADEVOLUCION,103) AS DATETIME) <= (CAST(@HASTA AS DATETIME))"
+" AND CAST(CONVERT(CHAR(10), D.FECHADEVOLUCION,103) AS DATETIME) <= (CAST(@HASTA AS DATETIME)) ORDER BY FECHAMOVIMIENTO"
 
         Try
             cnn = objcon.Abrir
@@ -147,6 +147,7 @@ Partial Public Class Funcion
 
             acostoinventario = stockinicial
             saldoimporte = stockinicial * aCostoP_cierre
+            acostounitario = aCostoP_cierre
             If (saldoimporte = 0) Then
                 Sql1 = ""
                 Sql1 = "DECLARE @HASTA DATETIME, " &

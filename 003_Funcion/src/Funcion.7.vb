@@ -175,7 +175,7 @@ Partial Public Class Funcion
             Dim codCompra As Long = 0
 
             Dim auxMoneda As Long
-            Dim cotizacionCosto As Long
+            Dim cotizacionCosto As Decimal
             fecha2 = Descripcion_Tabla("ISNULL(CONVERT(VARCHAR(10), MAX(FECHACOMPRA), 103), '0')", "COMPRAS C INNER JOIN COMPRASDETALLE CD ON CD.CODCOMPRA = C.CODCOMPRA ", "CD.CODPRODUCTO = " & codProducto & " AND C.FECHACOMPRA < CAST('" & fecha & "' AS DATETIME) ---", "", 0)
             If fecha2 <> "0" Then
                 'hay compra
@@ -188,7 +188,7 @@ Partial Public Class Funcion
                 End If
             Else
                 'aca buscar costo promedio del ultimo ajuste
-                fecha2 = Descripcion_Tabla("CONVERT(VARCHAR(10), FECHAAJUSTE, 103)", "AJUSTE A INNER JOIN AJUSTEDETALLE AD ON AD.CODAJUSTE = A.CODAJUSTE ", "A.TIPOAJUSTE = 1 AND AD.CODPRODUCTO = " & codProducto & " AND A.FECHAAJUSTE < CAST('" & fecha & "' AS DATETIME) ---", "", 0)
+                fecha2 = Descripcion_Tabla("ISNULL(CONVERT(VARCHAR(10), MAX(FECHAAJUSTE), 103), '0')", "AJUSTE A INNER JOIN AJUSTEDETALLE AD ON AD.CODAJUSTE = A.CODAJUSTE ", "A.TIPOAJUSTE = 1 AND AD.CODPRODUCTO = " & codProducto & " AND A.FECHAAJUSTE < CAST('" & fecha & "' AS DATETIME) ---", "", 0)
                 If fecha2 <> "0" Then
                     'hay ajuste
                     codCompra = Maximo("A.CODAJUSTE", "AJUSTE A INNER JOIN AJUSTEDETALLE AD ON AD.CODAJUSTE = A.CODAJUSTE WHERE A.TIPOAJUSTE = 1 AND AD.CODPRODUCTO = " & codProducto & " AND A.FECHAAJUSTE = CAST('" & fecha2 & "' AS DATETIME)")

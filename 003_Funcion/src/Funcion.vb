@@ -69,7 +69,7 @@ Partial Public Class Funcion
     Function AjusteDecimalesString(ByVal Valor As Decimal, ByVal candecimales As Integer) As String
         Dim varformat As String = "{0:N" & candecimales & "}"
         Dim restxt As String = ""
-        restxt = String.Format(varformat, Math.Truncate(Convert.ToDouble(Valor) * (Math.Pow(10, candecimales))) / Math.Pow(10, candecimales))
+        restxt = String.Format(varformat, Math.Truncate(Valor * CDec(Math.Pow(10, candecimales))) / CDec(Math.Pow(10, candecimales)))
         If candecimales > 0 Then
             Return restxt.TrimEnd("0"c).TrimEnd(","c)
         Else

@@ -93,6 +93,14 @@ Public Class FuncionPruebas
         Assert.Equal({"001 CASA CENTRAL", "002 DEPOSITO"}, f.Sucursal(1).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("Nombre")))
         Assert.Equal("EMPRESA", f.Empresa().Tables(0).Rows(0)("NOMBRE"))
         Assert.True(f.ExistePrioridad("MONEDA", "CODMONEDA", 1))
+        ' Tarjetas, procesadoras y tipos de pago, con "NO ASIGNADO" (código 0) primero.
+        Vaciar("TIPOTARJETADE", "PROCESADORATARJETA", "TIPOPAGODE")
+        Sql("INSERT INTO TIPOTARJETADE (CODTIPOTARJETADE, DESTIPOTARJETADE) VALUES (2, 'DEBITO') INSERT INTO TIPOTARJETADE (CODTIPOTARJETADE, DESTIPOTARJETADE) VALUES (1, 'CREDITO')
+             INSERT INTO PROCESADORATARJETA (CODPROCESADORATARJETA, DESPROCESADORATARJETA) VALUES (2, 'DEBITO') INSERT INTO PROCESADORATARJETA (CODPROCESADORATARJETA, DESPROCESADORATARJETA) VALUES (1, 'CREDITO')
+             INSERT INTO TIPOPAGODE (CODTIPOPAGODE, DESTIPOPAGODE) VALUES (2, 'DEBITO') INSERT INTO TIPOPAGODE (CODTIPOPAGODE, DESTIPOPAGODE) VALUES (1, 'CREDITO')")
+        For Each lista In {f.TarjetaDE(), f.Procesadora(), f.TipoPagoDE()}
+            Assert.Equal({"NO ASIGNADO", "CREDITO", "DEBITO"}, lista.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("Nombre")))
+        Next
     End Sub
 
     <Fact>
@@ -175,6 +183,40 @@ Public Class FuncionPruebas
         Assert.Equal(10666.66667D, f.CalcularCostoAnterior(1, "01/03/2026", 1, 1))
         ' En otra moneda: por la cotización de la compra y dividido por la de la nueva.
         Assert.Equal(10666.66667D * 1 / 7000, f.CalcularCostoAnterior(1, "01/03/2026", 2, 7000))
+        ' Una compra en dólares, a su cotización con decimales.
+        Sql("INSERT INTO COMPRAS (CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, CODMONEDA, NUMCOMPRA, FECHACOMPRA, COTIZACION1) VALUES (2, 1, 1, 2, 2, 'C2', '10/02/2026', 7450.60)
+             INSERT INTO COMPRASDETALLE (CODCOMPRA, CODPRODUCTO, CANTIDADCOMPRA, COSTOUNITARIO, COSTOPROMEDIO) VALUES (2, 1, 1, 2.5, 2.5)")
+        Assert.Equal(18626.5D, f.CalcularCostoAnterior(1, "01/03/2026", 1, 1))
+        ' Sin compra anterior, el costo del último ajuste positivo.
+        Sql("INSERT INTO AJUSTE (CODAJUSTE, CODEMPRESA, CODSUCURSAL, CODMONEDA, NUMAJUSTE, FECHAAJUSTE, TIPOAJUSTE, COTIZACION1) VALUES (1, 1, 1, 1, 'A1', '10/01/2026', 1, 1)
+             INSERT INTO AJUSTEDETALLE (CODAJUSTE, CODPRODUCTO, CANTIDADAJUSTE, COSTOPROMEDIO) VALUES (1, 1, 1, 500)
+             INSERT INTO AJUSTE (CODAJUSTE, CODEMPRESA, CODSUCURSAL, CODMONEDA, NUMAJUSTE, FECHAAJUSTE, TIPOAJUSTE, COTIZACION1) VALUES (2, 1, 1, 1, 'A2', '20/01/2026', 1, 1)
+             INSERT INTO AJUSTEDETALLE (CODAJUSTE, CODPRODUCTO, CANTIDADAJUSTE, COSTOPROMEDIO) VALUES (2, 1, 1, 700)")
+        Assert.Equal(700D, f.CalcularCostoAnterior(1, "01/02/2026", 1, 1))
+        Assert.Equal(0, d.Cantidad)
+    End Sub
+
+    <Fact>
+    Public Sub F8_CostoPromedioSigueLosMovimientosPorFecha()
+        ' Sin stock: compras de 10 a 1000 (05/03) y de 10 a 1300 (10/03), y una venta de 5 (15/03).
+        Maestros()
+        Sql("UPDATE PRODUCTOSUCURSAL SET STOCKINICIAL = 0
+             INSERT INTO VENTAS (CODVENTA, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, NUMVENTA, FECHAVENTA, ESTADO) VALUES (1, 1, 1, 2, 'V1', '15/03/2026', 0)
+             INSERT INTO VENTASDETALLE (CODVENTA, CODPRODUCTO, CANTIDADVENTA) VALUES (1, 1, 5)
+             INSERT INTO COMPRAS (CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, CODMONEDA, NUMCOMPRA, FECHACOMPRA, COTIZACION1) VALUES (1, 1, 1, 2, 1, 'C1', '05/03/2026', 1)
+             INSERT INTO COMPRASDETALLE (CODCOMPRA, CODPRODUCTO, CANTIDADCOMPRA, COSTOUNITARIO) VALUES (1, 1, 10, 1000)
+             INSERT INTO COMPRAS (CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, CODMONEDA, NUMCOMPRA, FECHACOMPRA, COTIZACION1) VALUES (2, 1, 1, 2, 1, 'C2', '10/03/2026', 1)
+             INSERT INTO COMPRASDETALLE (CODCOMPRA, CODPRODUCTO, CANTIDADCOMPRA, COSTOUNITARIO) VALUES (2, 1, 10, 1300)")
+        Assert.Equal(1150D, f.CostoPromedio(1, "31/12/2026", 1, 0))
+
+        ' 10 en stock al costo de cierre de 9000: la venta de 4 (04/03) sale a ese costo antes de la compra de 10 a 12000 (06/03).
+        Maestros()
+        Sql("UPDATE PRODUCTOSUCURSAL SET STOCKINICIAL = 10, COSTOPPALCIERRE = 9000
+             INSERT INTO VENTAS (CODVENTA, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, NUMVENTA, FECHAVENTA, ESTADO) VALUES (1, 1, 1, 2, 'V1', '04/03/2026', 0)
+             INSERT INTO VENTASDETALLE (CODVENTA, CODPRODUCTO, CANTIDADVENTA) VALUES (1, 1, 4)
+             INSERT INTO COMPRAS (CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, CODMONEDA, NUMCOMPRA, FECHACOMPRA, COTIZACION1) VALUES (1, 1, 1, 2, 1, 'C1', '06/03/2026', 1)
+             INSERT INTO COMPRASDETALLE (CODCOMPRA, CODPRODUCTO, CANTIDADCOMPRA, COSTOUNITARIO) VALUES (1, 1, 10, 12000)")
+        Assert.Equal(10875D, f.CostoPromedio(1, "31/12/2026", 1, 0))
         Assert.Equal(0, d.Cantidad)
     End Sub
 
@@ -255,6 +297,7 @@ Public Class FuncionPruebas
         Assert.True(f.IsValidEmail("juan@cliente.com.py"))
         Assert.False(f.IsValidEmail("juan@cliente"))
         Assert.Equal("1.234,5", f.AjusteDecimalesString(1234.567D, 1))
+        Assert.Equal("1,15", f.AjusteDecimalesString(1.15D, 2))
     End Sub
 
     <Fact>
