@@ -77,9 +77,9 @@ namespace Emailer
                     debug_mail += Environment.NewLine + "Error al enviar el Mail: " + ex.Message;
 
                 }
-                // This loop runs after the try/catch, so attachment files are deleted whether the
-                // send succeeded or failed. Adjuntos must not be null, since foreach over null
-                // throws.
+                // This loop runs after the try/catch, so when eliminarAdjuntos is set the attachment
+                // files are deleted whether the send succeeded or failed.
+                if (eliminarAdjuntos && Adjuntos != null)
                 foreach (string _archivo in Adjuntos)
                 {
                     try
@@ -127,6 +127,7 @@ namespace Emailer
                     debug_mail += Environment.NewLine + "Error al enviar el Mail: " + ex.Message;
 
                 }
+                if (eliminarAdjuntos && Adjuntos != null)
                 foreach (string _archivo in Adjuntos)
                 {
                     try
@@ -157,8 +158,8 @@ namespace Emailer
                 };
                 EmailSender email = new EmailSender(SMTP, _configuracionCorreo.CorreoDeEnvio);
                 // The async lambda is stored as an Action, so it runs as async void. Send errors
-                // are caught inside it, and the files are deleted only after the awaited send
-                // finishes.
+                // are caught inside it, and the files, when asked for, are deleted only after the
+                // awaited send finishes.
                 Action _action = async () => 
                 {
                     try
@@ -169,6 +170,7 @@ namespace Emailer
                     {
 
                     }
+                    if (eliminarAdjuntos && Adjuntos != null)
                     foreach (string _archivo in Adjuntos)
                     {
                         try
@@ -209,6 +211,7 @@ namespace Emailer
 
                     }
                    
+                    if (eliminarAdjuntos && Adjuntos != null)
                     foreach (string _archivo in Adjuntos)
                     {
                         try

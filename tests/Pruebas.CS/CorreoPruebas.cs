@@ -95,6 +95,21 @@ namespace Pruebas
         }
 
         [Fact]
+        public void E1_SinEliminarAdjuntosLosArchivosQuedanYSinAdjuntosTambienSeEnvia()
+        {
+            var adjunto = Archivo("queda.pdf", "kude");
+            var correo = new Correo { Destinatario = "juan@cliente.com.py", Asunto = "Queda", Body = "<p>Queda</p>", Adjuntos = new[] { adjunto } };
+            string log = "";
+
+            Assert.Equal("Correo Enviado Correctamente!!", correo.Enviar(Configuracion(), ref log, false));
+            Assert.Equal(Environment.NewLine + "Correo Enviado Correctamente!!", correo.Enviar(Configuracion(), false));
+            Assert.True(File.Exists(adjunto));
+            correo.Adjuntos = null;
+            Assert.Equal("Correo Enviado Correctamente!!", correo.Enviar(Configuracion(), ref log, true));
+            Assert.Equal(Environment.NewLine + "Correo Enviado Correctamente!!", correo.Enviar(Configuracion(), true));
+        }
+
+        [Fact]
         public void E1_UnEnvioFallidoOUnaConfiguracionNulaSeInforman()
         {
             var adjunto = Archivo("fallido.pdf", "kude");
