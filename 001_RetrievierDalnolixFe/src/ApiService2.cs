@@ -64,7 +64,7 @@ namespace RetrievierDalnolixFe
                 String url = uri + cdc;
                 funcion.escribirenarchivo("Url de la consulta: " + url, "JsonLogsito.txt");
                 // Realiza la solicitud GET
-                HttpClient client = new HttpClient();
+                HttpClient client = httpClient ?? (httpClient = new HttpClient());
                 retorno = (retorno + System.Environment.NewLine + "Iniciando Consulta del Comprobante (" + tipocomprobante + "): " + codigo.ToString());
                 HttpResponseMessage response = await client.GetAsync(url);
 
