@@ -169,8 +169,8 @@ Public Class IntegradorFe
         Try
             Return funcion.obtenercomprobantespendientesderespuesta()
         Catch ex As Exception
-            ' Any error while fetching is turned into Nothing, so a failure looks the same as
-            ' having no pending invoices.
+            ' Any error while fetching is logged and turned into Nothing.
+            AgregarTextoLogConsulta("(Explotó) Error al recuperar los comprobantes pendientes: " & ex.Message)
             Return Nothing
         End Try
     End Function

@@ -95,8 +95,7 @@ Public Class EnvioCorreo
         Dim codCliente As Int64 = sentFunction.Validar_Tabla("CODCLIENTE", "VENTAS", "CODVENTA", codComprobante, 1)
 
 
-        ' If any lookup here fails, the error is logged and the report is exported without this
-        ' data source.
+        ' If any lookup here fails, the error is logged and returned, and no mail is sent.
         Try
             Dim codsucursal As String = sentFunction.ExecuteScalar("SELECT CODSUCURSAL FROM VENTAS WHERE CODVENTA = " & codComprobante)
             Dim desSucursal As String = sentFunction.ExecuteScalar("SELECT DESSUCURSAL FROM SUCURSAL WHERE CODSUCURSAL = " & codsucursal)
@@ -110,7 +109,7 @@ Public Class EnvioCorreo
 
         Catch ex As Exception
             sentFunction.escribirenarchivo("exex + error: " & ex.ToString, "JsonLogsito.txt")
-
+            Return texto & vbCrLf & "Error al armar el reporte: " & ex.Message
         End Try
 
 
@@ -146,6 +145,7 @@ Public Class EnvioCorreo
             Dim msjerror As String = ""
             texto &= vbCrLf & correo.Enviar(emailerconfi, msjerror, True)
         Catch ex As Exception
+            texto &= vbCrLf & "Error al enviar el Mail: " & ex.Message
         Finally
         End Try
 
@@ -350,9 +350,7 @@ VDE.CDC ='" & Replace(CDC, "'", "''") & "'").Rows(0)
         correo.Body = BODYCORREO(sentFunction.Descripcion_Tabla("ISNULL(RTRIM(APELLIDO),'') + ' ' + ISNULL(RTRIM(NOMBRE),'') ", "CLIENTES", "CODCLIENTE", codCliente, 1), CDC, "Nota de Remisión Electrónica")
         correo.Destinatario = correos
         correo.Asunto = $"Se ha emitido el comprobante con cdc {CDC}"
-        ' Assigning instead of appending replaces the start message and mail settings, so the
-        ' result holds only the Enviar output.
-        texto = vbCrLf & correo.Enviar(emailerconfi, True)
+        texto &= vbCrLf & correo.Enviar(emailerconfi, True)
         final = texto
         Return final
 
@@ -389,8 +387,8 @@ VDE.CDC ='" & Replace(CDC, "'", "''") & "'").Rows(0)
     End Function
 
     ''' <summary>
-    ''' Returns the full path of the exported PDF. If any step throws, the error is logged and the
-    ''' function returns Nothing.
+    ''' Returns the full path of the exported PDF. If any step throws, the error is logged and
+    ''' thrown again.
     ''' </summary>
     Function ExportarReporteRD(ByVal Reporte As ReportDocument) As String
         Try
@@ -428,7 +426,7 @@ VDE.CDC ='" & Replace(CDC, "'", "''") & "'").Rows(0)
             Return rutaCompleta
         Catch ex As Exception
             sentFunction.escribirenarchivo("(exex) exploto en el exportar pdf: " & ex.ToString, "JsonLogsito.txt")
-
+            Throw
         End Try
     End Function
     ''' <summary>
