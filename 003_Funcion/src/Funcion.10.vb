@@ -86,16 +86,14 @@ Partial Public Class Funcion
 
                 ' Conversion de Moneda del Ajuste
                 If codMonedaAjuste <> codMonedaProduccion Then
-                    If codMonedaAjuste = 1 Then
-                        costoPromedio = CDec(vFila("COSTO")) * CDec(vFila("COTIZACION") / CDec(dtDetalle.Rows(0).Item("COTIZACION")))
-                    End If
+                    costoPromedio = CDec(vFila("COSTO")) * CDec(vFila("COTIZACION") / CDec(dtDetalle.Rows(0).Item("COTIZACION")))
                 Else
                     costoPromedio = vFila("COSTO")
                 End If
 
                 If costoPromedioAjuste <> costoPromedio Then
                     pCostoPromedio = CStr(costoPromedio)
-                    pCostoPromedio = pCostoPromedio.Replace(".", "")
+                    pCostoPromedio = CDec(pCostoPromedio).ToString(formato)
                     pCostoPromedio = pCostoPromedio.Replace(",", ".")
                     ' Actualizar el Costo Promedio del Ajuste 
                     ser.Abrir(cnn)
@@ -124,7 +122,7 @@ Partial Public Class Funcion
             MsgBox("Error" & vbCrLf & ex.Message)
             Return False
         Finally
-
+            ser.Cerrar(cnn)
         End Try
     End Function
 
@@ -209,14 +207,12 @@ Partial Public Class Funcion
 
                 ' Conversion de Moneda de la Transferencia
                 If codMonedaTransferencia <> codMonedaProduccion Then
-                    If codMonedaTransferencia = 1 Then
-                        costoPromedio = CDec(vFila("COSTO")) * CDec(vFila("COTIZACION") / CDec(dtDetalle.Rows(0).Item("COTIZACION")))
-                    End If
+                    costoPromedio = CDec(vFila("COSTO")) * CDec(vFila("COTIZACION") / CDec(dtDetalle.Rows(0).Item("COTIZACION")))
                 Else
                     costoPromedio = vFila("COSTO")
                 End If
                 pCostoPromedio = CStr(costoPromedio)
-                pCostoPromedio = pCostoPromedio.Replace(".", "")
+                pCostoPromedio = CDec(pCostoPromedio).ToString(formato)
                 pCostoPromedio = pCostoPromedio.Replace(",", ".")
 
                 If costoPromedioTransferencia <> costoPromedio Then
@@ -287,7 +283,7 @@ Partial Public Class Funcion
             MsgBox("Error" & vbCrLf & ex.Message)
             Return False
         Finally
-
+            ser.Cerrar(cnn)
         End Try
     End Function
 

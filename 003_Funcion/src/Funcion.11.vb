@@ -31,7 +31,7 @@ Partial Public Class Funcion
             da.Fill(dts)
             For i = 0 To dts.Rows.Count - 1
                 Dim COSTO1 As String = CType(dts.Rows(i)("COSTOPP"), Decimal)
-                COSTO1 = COSTO1.Replace(".", "")
+                COSTO1 = CDec(COSTO1).ToString(formato)
                 COSTO1 = COSTO1.Replace(",", ".")
                 sql = " UPDATE PRODUCCIONMATADEROINGRESO " & _
 " SET COSTO = " & COSTO1 & " " & _
@@ -81,8 +81,8 @@ Partial Public Class Funcion
                 End If
                 dr.Close()
                 sql = ""
-                sql &= " SELECT SUM(PMS.CANTIDAD) AS CANTIDADTOTAL, " & _
-                    " SUM(PMS.CANTIDAD * PMS.PRECIO) AS PRECIOTOTAL " & _
+                sql &= " SELECT ISNULL(SUM(PMS.CANTIDAD), 0) AS CANTIDADTOTAL, " & _
+                    " ISNULL(SUM(PMS.CANTIDAD * PMS.PRECIO), 0) AS PRECIOTOTAL " & _
                     " FROM PRODUCCIONMATADEROSALIDA PMS " & _
                     " WHERE PMS.CODPRODUCCION = " & CODPRODUCCION
                 cmd.CommandText = sql
@@ -112,14 +112,14 @@ Partial Public Class Funcion
                     PORCPRECIO = ((PRECIO * CANTIDAD) / PRECIOTOTAL)
                     COSTO = ((COSTOTOTAL * PORCPRECIO) / CANTIDAD)
 
-                    costoTexto = COSTO : costoTexto = costoTexto.Replace(".", "") : costoTexto = costoTexto.Replace(",", ".")
+                    costoTexto = COSTO : costoTexto = CDec(costoTexto).ToString(formato) : costoTexto = costoTexto.Replace(",", ".")
                     sql = "" : sql &= " UPDATE PRODUCCIONMATADEROSALIDA SET COSTO = " & costoTexto & " " & _
 " WHERE CODPRODUCCION = " & CODPRODUCCION & _
 " AND CODPRODUCTO = " & CODPRODUCTO : ser.Abrir(cnn) : cmd.Connection = cnn
                     cmd.CommandText = sql : cmd.ExecuteNonQuery() : ser.Cerrar(cnn)
                     If Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO",
                                      "CODPRODUCTO = " & CODPRODUCTO &
-                                     " AND FECHA <= CAST('" & dts.Rows(i)("FECHAPRODUCCION") & "' AS DATETIME) ---",
+                                     " AND FECHA < CAST('" & dts.Rows(i)("FECHAPRODUCCION") & "' AS DATETIME) ---",
                                      "", "") = 0 Then
                         COSTOANTERIOR = CalcularCostoAnterior(CODPRODUCTO, dts.Rows(i)("FECHAPRODUCCION"), 1, 1)
                     Else
@@ -149,7 +149,7 @@ Partial Public Class Funcion
                         Case Is > 0
                             costoTexto = Math.Round((((STOCKANTERIOR * COSTOANTERIOR) + (CANTIDAD * COSTO)) / (STOCKANTERIOR + CANTIDAD)), 5)
                     End Select
-                    costoTexto = costoTexto.Replace(".", "") : costoTexto = costoTexto.Replace(",", ".")
+                    costoTexto = CDec(costoTexto).ToString(formato) : costoTexto = costoTexto.Replace(",", ".")
 
                     ser.Abrir(cnn) : cmd.Connection = cnn
                     sql = " UPDATE PRODUCTOS SET COSTOPP = " & costoTexto & " " & _
@@ -179,6 +179,7 @@ Partial Public Class Funcion
             MsgBox("Error" & vbCrLf & ex.Message)
             Return False
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
 End Class

@@ -133,10 +133,10 @@ ByVal cuentaMercaderia As Long) As Boolean
 
                         End If
                         contador = contador + 1
-                        ' The SQL literal needs a dot decimal point. This conversion expects the
-                        ' current culture to write the decimal with a comma: 3,5 becomes 3.5.
+                        ' The SQL literal needs a dot decimal point. The quantity is written with
+                        ' the es-PY comma first, whatever the current culture: 3,5 becomes 3.5.
                         ordenComprobante = dt.Rows(K).Item("CANTIDAD")
-                        ordenComprobante = ordenComprobante.Replace(".", "")
+                        ordenComprobante = CDec(ordenComprobante).ToString(formato)
                         ordenComprobante = ordenComprobante.Replace(",", ".")
                         ' The same quantity goes into the gross and transferred columns. It is
                         ' then subtracted at the origin and added at the destination. A missing

@@ -293,7 +293,7 @@ Partial Public Class Funcion
                 End If
 
                 Dim costoPromedio As String = CStr(Math.Round(costoAjuste, 5))
-                costoPromedio = costoPromedio.Replace(".", "")
+                costoPromedio = CDec(costoPromedio).ToString(formato)
                 costoPromedio = costoPromedio.Replace(",", ".")
 
 
@@ -321,7 +321,7 @@ Partial Public Class Funcion
             MsgBox("Error" & vbNewLine & ex.Message)
             Return False
         Finally
-
+            ser.Cerrar(cnn)
         End Try
     End Function
 End Class

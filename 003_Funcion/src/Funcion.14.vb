@@ -68,7 +68,7 @@ Partial Public Class Funcion
 
                 lineaNumero = lineaNumero + 1
                 cantidad = CDec(dt.Rows(i).Item("CANTIDAD"))
-                cantidad = cantidad.Replace(".", "")
+                cantidad = CDec(cantidad).ToString(formato)
                 cantidad = cantidad.Replace(",", ".")
                 sql = ""
                 sql = " DECLARE @CODPRODUCTO NUMERIC(18) " & _
@@ -183,7 +183,7 @@ Partial Public Class Funcion
 
                 codOrdenProduccion = dt.Rows(i).Item("CODORDENPRODUCCION")
                 costoString = costo
-                costoString = costoString.Replace(".", "")
+                costoString = CDec(costoString).ToString(formato)
                 costoString = costoString.Replace(",", ".")
                 ser.Abrir(cnn)
                 cmd.Connection = cnn
@@ -220,6 +220,7 @@ Partial Public Class Funcion
             MsgBox("Error" & vbCrLf & ex.Message)
             Return False
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
 

@@ -56,7 +56,7 @@ Partial Public Class Funcion
                 codigoProducto = dtIngresoPollo.Rows(i).Item("CODPRODUCTO")
                 nombreProducto = dtIngresoPollo.Rows(i).Item("DESPRODUCTO")
                 fechaComprobante = dtIngresoPollo.Rows(i).Item("FECHA")
-                If Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", "CODPRODUCTO = " & codigoProducto & " AND FECHA <= CAST('" & fechaComprobante & "' AS DATETIME) ---", "", "") = 0 Then
+                If Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", "CODPRODUCTO = " & codigoProducto & " AND FECHA < CAST('" & fechaComprobante & "' AS DATETIME) ---", "", "") = 0 Then
                     costoAnterior = CalcularCostoAnterior(codigoProducto, fechaComprobante, 1, 1)
                 Else
                     Dim fechaUltimoCosto As String = Descripcion_Tabla("CONVERT(VARCHAR(10), MAX(FECHA), 103)", "COSTOPROMEDIO", "CODPRODUCTO = " & codigoProducto & " AND FECHA < CAST('" & fechaComprobante & "' AS DATETIME) ---", "", 0)
@@ -83,7 +83,7 @@ Partial Public Class Funcion
 
                 costoCero = costoPromedio
 
-                costoCero = costoCero.Replace(".", "")
+                costoCero = CDec(costoCero).ToString(formato)
                 costoCero = costoCero.Replace(",", ".")
 
                 If Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", "CODPRODUCTO = " & codigoProducto & " ---", "", "") = 0 Then
@@ -132,7 +132,7 @@ Partial Public Class Funcion
             MsgBox("Error" & vbCrLf & ex.Message)
             Return False
         Finally
-
+            ser.Cerrar(cnn)
         End Try
     End Function
 
@@ -150,7 +150,7 @@ Partial Public Class Funcion
 
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
             Throw New Exception(ex.ToString())
@@ -184,7 +184,7 @@ Partial Public Class Funcion
             End Try
 
         End If
-
+        Me.ser.Cerrar(Me.cnn)
     End Sub
 
     Public Function getVentas(ByVal condicion As String, ByVal codEmpresa As Short) As DataTable

@@ -42,9 +42,11 @@ Partial Public Class Funcion
 
         Try
             cmd = New SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             BuscarMovimiento = dr
-
+        Catch
+            ser.Cerrar(cnn)
+            Throw
         Finally
 
         End Try
@@ -67,9 +69,11 @@ Partial Public Class Funcion
         Try
             cmd = New SqlCommand(sql, cnn)
 
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             ConBuscar = dr
-
+        Catch
+            ser.Cerrar(cnn)
+            Throw
         Finally
 
         End Try
@@ -97,9 +101,11 @@ Partial Public Class Funcion
             cmd = New SqlCommand(sql, cnn)
             cmd.Parameters.AddWithValue("@codempresa", If(cod_empresa, ""))
 
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Buscar = dr
-
+        Catch
+            ser.Cerrar(cnn)
+            Throw
         Finally
 
         End Try
@@ -124,9 +130,11 @@ Partial Public Class Funcion
             cmd = New SqlCommand(sql, cnn)
             cmd.Parameters.AddWithValue("@codempresa", If(codigo_empresa, ""))
 
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             BuscarCuenta = dr
-
+        Catch
+            ser.Cerrar(cnn)
+            Throw
         Finally
 
         End Try
@@ -151,6 +159,7 @@ Partial Public Class Funcion
             da.Fill(ds)
         Catch ex As Exception
             MsgBox("No se pudo realizar la Conexión." & vbNewLine & "Verifique el Servidor.", MsgBoxStyle.SystemModal + MsgBoxStyle.Critical, "Acceso")
+            ds = New DataSet
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -222,7 +231,7 @@ Partial Public Class Funcion
                 ser.Cerrar(cnn)
             End Try
         Finally
-
+            ser.Cerrar(cnn)
         End Try
 
     End Function
@@ -234,7 +243,7 @@ Partial Public Class Funcion
         ser = New BD.ABD
         cnn = ser.Abrir()
 
-        b = DateTime.Parse(Now, formato)
+        b = Now
         strFecha = b
 
         Try
@@ -401,7 +410,7 @@ Partial Public Class Funcion
         cnn = ser.Abrir()
         If fecha = "no hay" Then
 
-            b = DateTime.Parse(Now, formato)
+            b = Now
             strFecha = b
 
             fecha = strFecha
@@ -679,7 +688,7 @@ Partial Public Class Funcion
         Catch ex As Exception
             MsgBox("Error" & vbNewLine & ex.Message)
         Finally
-
+            ser.Cerrar(cnn)
         End Try
         Descripcion_Tabla = 0
     End Function

@@ -57,7 +57,7 @@ Partial Public Class Funcion
 
         Try
             cmd = New SqlClient.SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
 
         Finally
@@ -227,7 +227,7 @@ Partial Public Class Funcion
         cnn = New SqlConnection
         cnn = ser.Abrir() '' Abre la conexion 
         Dim cmd As SqlCommand = cnn.CreateCommand
-        b = Date.Parse(Now, formato)
+        b = Now
         strFecha = b
         '' Comienza la transacción
         Dim tx As SqlTransaction
@@ -237,7 +237,7 @@ Partial Public Class Funcion
 
         Try
             sql = "UPDATE MODULOS SET [SELECT] = " & ModSelect & ", [INSERT] = " & ModInsert & ", [UPDATE] = " & ModUpdate & ", [DELETE] = " & ModDelete & ", [PRINT] = " & ModPrint & ", " & _
-                  "VENCIDAS = " & ModVencidas & ", LIMITECREDITO = " & ModLimiteCredito & ", [DESC] = " & ModDesc & ", ANULAR = " & ModAnular & ", FECGRA = '" & strFecha & "' WHERE CODMODULO = " & Codigo_De_Modulo & " AND CODSISTEMAS = " & Codigo_De_Sistemas & " AND USUARIO = " & Codigo_De_Usuario & ""
+                  "VENCIDAS = " & ModVencidas & ", LIMITECREDITO = " & ModLimiteCredito & ", [DESC] = " & ModDesc & ", ANULAR = " & ModAnular & ", FECGRA = '" & strFecha & "' WHERE CODMODULO = " & Codigo_De_Modulo & " AND CODSISTEMAS = " & Codigo_De_Sistemas & " AND USUARIO = " & Codigo_De_Usuario & " AND CODEMPRESA = " & Codigo_De_Empresa
 
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
@@ -408,7 +408,7 @@ Partial Public Class Funcion
 
         Try
             cmd = New SqlClient.SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
 
         Finally
@@ -455,7 +455,7 @@ Partial Public Class Funcion
 
         Try
             cmd = New SqlClient.SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
 
         Finally
@@ -500,7 +500,7 @@ Partial Public Class Funcion
 
         Try
             cmd = New SqlClient.SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
 
         Finally
@@ -537,7 +537,7 @@ Partial Public Class Funcion
 
         Try
             cmd = New SqlClient.SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
 
         Finally

@@ -99,7 +99,7 @@ Partial Public Class Funcion
 " WHERE VD.CODPRODUCTO = @PRODUCTO AND V.CODEMPRESA = @EMPRE  " &
 " AND V.CODVENTA = VD.CODVENTA AND V.CODCOMPROBANTE = T.CODCOMPROBANTE  " &
 " AND (V.ESTADO = 0 OR V.ESTADO = 9) " &
-" AND VD.CODPRODUCTO = PS.CODPRODUCTO " &
+" AND VD.CODPRODUCTO = PS.CODPRODUCTO AND PS.CODSUCURSAL = V.CODSUCURSAL " &
 " AND CAST(CONVERT(CHAR(10), V.FECHAVENTA,103) AS DATETIME) >= CAST(CONVERT(CHAR(10), PS.ULTIMOINVENTARIO,103) AS DATETIME) " &
 " AND CAST(CONVERT(CHAR(10), V.FECHAVENTA,103) AS DATETIME) <= (CAST(@HASTA AS DATETIME)) " &
 " UNION ALL " &
@@ -109,12 +109,12 @@ Partial Public Class Funcion
 " ISNULL((SELECT FACTORVENTA " &
 "FROM COTIZACION " &
 "WHERE FECHAMOVIMIENTO = (SELECT MAX(FECHAMOVIMIENTO) AS MAXIMO FROM COTIZACION WHERE CODEMPRESA = @EMPRE AND CODMONEDA = @MONE " &
-" AND FECHAMOVIMIENTO <= C.FECHACOMPRA)AND CODEMPRESA = @EMPRE AND CODMONEDA = @MONE),0) " &
+" AND FECHAMOVIMIENTO <= C.FECHACOMPRA)AND CODEMPRESA = @EMPRE AND CODMONEDA = @MONE),1) " &
 " AS COSTO, 0.00 AS COSTOPRO " &
 " FROM COMPRAS C, COMPRASDETALLE CD, TIPOCOMPROBANTE T, PRODUCTOSUCURSAL PS  " &
 " WHERE CD.CODPRODUCTO = @PRODUCTO AND C.CODEMPRESA = @EMPRE  " &
 " AND C.CODCOMPRA = CD.CODCOMPRA AND C.CODCOMPROBANTE = T. CODCOMPROBANTE  " &
-" AND CD.CODPRODUCTO = PS.CODPRODUCTO " &
+" AND CD.CODPRODUCTO = PS.CODPRODUCTO AND PS.CODSUCURSAL = C.CODSUCURSAL " &
 " AND CAST(CONVERT(CHAR(10), C.FECHACOMPRA,103) AS DATETIME) >= CAST(CONVERT(CHAR(10), PS.ULTIMOINVENTARIO,103) AS DATETIME) " &
 " AND CAST(CONVERT(CHAR(10), C.FECHACOMPRA,103) AS DATETIME) <= (CAST(@HASTA AS DATETIME)) " &
 " UNION ALL " &
@@ -125,7 +125,7 @@ Partial Public Class Funcion
 " WHERE AD.CODPRODUCTO = @PRODUCTO AND A.CODEMPRESA = @EMPRE " &
 " AND A.CODAJUSTE = AD.CODAJUSTE  " &
 " AND A.CODCOMPROBANTE = T.CODCOMPROBANTE " &
-" AND AD.CODPRODUCTO = PS.CODPRODUCTO " &
+" AND AD.CODPRODUCTO = PS.CODPRODUCTO AND PS.CODSUCURSAL = A.CODSUCURSAL " &
 " AND CAST(CONVERT(CHAR(10), A.FECHAAJUSTE,103) AS DATETIME) >= CAST(CONVERT(CHAR(10), PS.ULTIMOINVENTARIO,103) AS DATETIME) " &
 " AND CAST(CONVERT(CHAR(10), A.FECHAAJUSTE,103) AS DATETIME) <= (CAST(@HASTA AS DATETIME)) " &
 " UNION ALL " &
@@ -135,7 +135,7 @@ Partial Public Class Funcion
 " FROM DEVOLUCION D, DEVOLUCIONDETALLE DD, TIPOCOMPROBANTE T, PRODUCTOSUCURSAL PS  " &
 " WHERE DD.CODPRODUCTO = @PRODUCTO AND D.CODEMPRESA = @EMPRE  " &
 " AND D.CODDEVOLUCION = DD.CODDEVOLUCION AND D.CODCOMPROBANTE = T. CODCOMPROBANTE  " &
-" AND DD.CODPRODUCTO = PS.CODPRODUCTO " &
+" AND DD.CODPRODUCTO = PS.CODPRODUCTO AND PS.CODSUCURSAL = D.CODSUCURSAL " &
 " AND CAST(CONVERT(CHAR(10), D.FECHADEVOLUCION,103) AS DATETIME) >= CAST(CONVERT(CHAR(10), PS.ULTIMOINVENTARIO,103) AS DATETIME) " &
 " AND CAST(CONVERT(CHAR(10), D.FECHADEVOLUCION,103) AS DATETIME) <= (CAST(@HASTA AS DATETIME)) ORDER BY FECHAMOVIMIENTO"
 
@@ -164,7 +164,7 @@ Partial Public Class Funcion
                                  " ISNULL((SELECT FACTORVENTA " &
                                  "FROM COTIZACION " &
                                  "WHERE FECHAMOVIMIENTO = (SELECT MAX(FECHAMOVIMIENTO) AS MAXIMO FROM COTIZACION WHERE CODEMPRESA = @EMPRE AND CODMONEDA = @MONE " &
-                                 " AND FECHAMOVIMIENTO <= C.FECHACOMPRA)AND CODEMPRESA = @EMPRE AND CODMONEDA = @MONE),0) " &
+                                 " AND FECHAMOVIMIENTO <= C.FECHACOMPRA)AND CODEMPRESA = @EMPRE AND CODMONEDA = @MONE),1) " &
                                  " AS COSTOUNITARIO   FROM COMPRASDETALLE CD, COMPRAS C, PRODUCTOSUCURSAL PS" &
                        " WHERE C.FECHACOMPRA = " &
                                     " (SELECT MIN(C.FECHACOMPRA) AS MINIMO" &
@@ -202,7 +202,7 @@ Partial Public Class Funcion
                 acostounitario = ultimocosto
 
                 valorunitario = ultimocosto
-                valorunitario = valorunitario.Replace(".", "")
+                valorunitario = CDec(valorunitario).ToString(formato)
                 valorunitario = valorunitario.Replace(",", ".")
 
                 If stockinicial > 0 Then
@@ -260,7 +260,7 @@ Partial Public Class Funcion
         sql = "SELECT CODMONEDA, NUMMONEDA, RTRIM(DESMONEDA) AS DESMONEDA, PRIORIDAD FROM MONEDA WHERE CODEMPRESA = '" & codigo_empresa & "' ORDER BY PRIORIDAD DESC"
         Try
             cmd = New SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Finally
 
@@ -273,7 +273,7 @@ Partial Public Class Funcion
         sql = "SELECT CODTIPOCLIENTE, NUMTIPOCLIENTE, RTRIM(DESTIPOCLIENTE) AS TIPOCLIENTE FROM TIPOCLIENTE WHERE CODEMPRESA = '" & codigo_empresa & "' "
         Try
             cmd = New SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Finally
 
@@ -376,7 +376,7 @@ Partial Public Class Funcion
     End Function
 #Region "Funciones Conta"
     Public Function Ajuste(ByVal importe As Decimal, ByVal candecimales As Integer)
-        If Convert.ToDouble(importe - Int(importe)) = 0.5 Then
+        If candecimales = 0 AndAlso Convert.ToDouble(importe - Int(importe)) = 0.5 Then
             importe = Convert.ToDouble(importe) + 0.01
         End If
         importe = Math.Round(importe, candecimales)
@@ -421,6 +421,9 @@ Partial Public Class Funcion
             da.Fill(dt)
             Return dt
         Catch ex As Exception
+            MsgBox("Error" & vbCrLf & ex.Message)
+        Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
 #End Region
@@ -447,6 +450,8 @@ Partial Public Class Funcion
         Catch ex As Exception
             MsgBox("Error" & vbCrLf & ex.Message)
             Return Nothing
+        Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
 #End Region

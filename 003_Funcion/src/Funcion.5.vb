@@ -61,6 +61,8 @@ Partial Public Class Funcion
             Return dt
         Catch ex As Exception
             MsgBox("Error" & vbCrLf & ex.Message)
+        Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
     Public Shared Function NumeroaLetras(ByVal vnum As Decimal) As String
@@ -216,6 +218,8 @@ Partial Public Class Funcion
                         Txt = Txt + SemGrupo(K)
                     End If
                 End If
+            ElseIf K = 3 And Long2 = 4 Then
+                Txt = Txt + SemGrupo(K)
             End If
 
         Next K
@@ -307,7 +311,7 @@ Partial Public Class Funcion
                 Return False
             End If
         Catch ex As Exception
-
+            MsgBox("Error" & vbCrLf & ex.Message)
             Return False
         Finally
             ser.Cerrar(cnn)
@@ -333,6 +337,7 @@ Partial Public Class Funcion
                 ser.Cerrar(cnn)
             End Try
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
     Public Function GetRucEmpresa(ByVal codempresa As String) As String
@@ -404,7 +409,7 @@ Partial Public Class Funcion
                 If CostoAnterior <> 0 Then
                     'Expresamos el costo como cadena
                     Costoceo = CStr(CostoAnterior)
-                    Costoceo = Costoceo.Replace(".", "")
+                    Costoceo = CDec(Costoceo).ToString(formato)
                     Costoceo = Costoceo.Replace(",", ".")
 
                     ser.Abrir(cnn)
@@ -433,7 +438,7 @@ Partial Public Class Funcion
                     CostoAnterior = Descripcion_Tabla("''), (COSTOPROMEDIO", "COSTOPROMEDIO", "CODPRODUCTO = " & Datatable.Rows(Contador).Item("PRODUCTO") & " AND FECHA = CAST('" & ultimaFecha & "' AS DATETIME) ---", "", 0)
                     'Expresamos el costo como cadena
                     Costoceo = CStr(CostoAnterior)
-                    Costoceo = Costoceo.Replace(".", "")
+                    Costoceo = CDec(Costoceo).ToString(formato)
                     Costoceo = Costoceo.Replace(",", ".")
 
                     ser.Abrir(cnn)

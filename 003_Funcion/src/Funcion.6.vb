@@ -70,7 +70,7 @@ Partial Public Class Funcion
 
                 If costo <> 0 Then
                     nuevo_costo = costo
-                    nuevo_costo = nuevo_costo.Replace(".", "")
+                    nuevo_costo = CDec(nuevo_costo).ToString(formato)
                     nuevo_costo = nuevo_costo.Replace(",", ".")
 
                     ser.Abrir(cnn)
@@ -78,7 +78,7 @@ Partial Public Class Funcion
                     sql = " UPDATE DEVOLUCIONDETALLE SET COSTOPROMEDIO = " & nuevo_costo & ", " & _
                           " COSTOULTIMO = " & nuevo_costo & " " & _
                           " WHERE CODPRODUCTO = " & dato.Rows(i)("PRODUCTO") & " AND " & _
-                          "CODDEVOLUCION IN (SELECT CODDEVOLUCION FROM DEVOLUCION WHERE FECHADEVOLUCION = CAST('" & dato.Rows(i)("FECHA") & "' AS DATETIME)) "
+                          "CODDEVOLUCION IN (SELECT CODDEVOLUCION FROM DEVOLUCION WHERE CODEMPRESA = " & codEmpresa & " AND FECHADEVOLUCION = CAST('" & dato.Rows(i)("FECHA") & "' AS DATETIME)) "
                     cmd.CommandText = sql
                     cmd.ExecuteNonQuery()
                     ser.Cerrar(cnn)
@@ -89,7 +89,7 @@ Partial Public Class Funcion
                     costo = Descripcion_Tabla("''), (COSTOPROMEDIO", "COSTOPROMEDIO", "CODPRODUCTO = " & dato.Rows(i)("PRODUCTO") & " AND " & _
                                               "FECHA = CAST('" & fecha_sgte & "' AS DATETIME) ---", "", 0)
                     nuevo_costo = costo
-                    nuevo_costo = nuevo_costo.Replace(".", "")
+                    nuevo_costo = CDec(nuevo_costo).ToString(formato)
                     nuevo_costo = nuevo_costo.Replace(",", ".")
 
                     ser.Abrir(cnn)
@@ -97,7 +97,7 @@ Partial Public Class Funcion
                     sql = " UPDATE DEVOLUCIONDETALLE SET COSTOPROMEDIO = " & nuevo_costo & ", " & _
                           " COSTOULTIMO = " & nuevo_costo & " " & _
                           " WHERE CODPRODUCTO = " & dato.Rows(i)("PRODUCTO") & " AND " & _
-                          "CODDEVOLUCION IN (SELECT CODDEVOLUCION FROM DEVOLUCION WHERE FECHADEVOLUCION = CAST('" & dato.Rows(i)("FECHA") & "' AS DATETIME)) "
+                          "CODDEVOLUCION IN (SELECT CODDEVOLUCION FROM DEVOLUCION WHERE CODEMPRESA = " & codEmpresa & " AND FECHADEVOLUCION = CAST('" & dato.Rows(i)("FECHA") & "' AS DATETIME)) "
                     cmd.CommandText = sql
                     cmd.ExecuteNonQuery()
                     ser.Cerrar(cnn)
@@ -127,6 +127,7 @@ Partial Public Class Funcion
             MsgBox("Error" & vbCrLf & ex.Message)
             EliminarCostoPromedio = False
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
 
@@ -171,6 +172,7 @@ Partial Public Class Funcion
                   "       INNER JOIN AJUSTEDETALLE AD ON AD.CODAJUSTE = A.CODAJUSTE " & vbCrLf & _
                   "       INNER JOIN PRODUCTOS P ON P.CODPRODUCTO = AD.CODPRODUCTO " & vbCrLf & _
                   "       WHERE A.TIPOAJUSTE = 1 AND P.CODPRODUCTO NOT IN (@CODPOLLITO, @CODPOLLO) " & vbCrLf & _
+                  "       AND A.CODEMPRESA = " & codEmpresa & " " & vbCrLf & _
                   "       AND P.ACTUALIZARSTOCK = 1 " & vbCrLf & _
                   "       AND A.FECHAAJUSTE <= CAST('31/12/2007' AS DATETIME) " & vbCrLf & _
                   "       ORDER BY P.CODPRODUCTO, A.FECHAAJUSTE, A.CODAJUSTE "
@@ -196,7 +198,7 @@ Partial Public Class Funcion
                 cantidad = dato.Rows(i)("CANTIDADAJUSTEDA")
                 costo = dato.Rows(i)("COSTOAJUSTE")
                 nuevo_costo = Math.Round(costo, 5)
-                nuevo_costo = nuevo_costo.Replace(".", "")
+                nuevo_costo = CDec(nuevo_costo).ToString(formato)
                 nuevo_costo = nuevo_costo.Replace(",", ".")
 
                 If costo <> 0 Then
@@ -226,6 +228,7 @@ Partial Public Class Funcion
             MsgBox("Error" & vbCrLf & ex.Message)
             ActualizarCostoPromedioAjusteInicial = False
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
 

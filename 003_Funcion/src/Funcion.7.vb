@@ -71,7 +71,7 @@ Partial Public Class Funcion
 
                 Dim COD As String
 
-                If Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", "CODPRODUCTO = " & CODPRODUCTO & " AND FECHA <= CAST('" & FECHADOC & "' AS DATETIME) ---", "", "") = 0 Then
+                If Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", "CODPRODUCTO = " & CODPRODUCTO & " AND FECHA < CAST('" & FECHADOC & "' AS DATETIME) ---", "", "") = 0 Then
                     COSTOPROMEDIOANTERIOR = CalcularCostoAnterior(CODPRODUCTO, FECHADOC, 1, 1)
                 Else
                     'BUSCAR FECHA ULTIMO COSTO PROMEDIO
@@ -91,11 +91,11 @@ Partial Public Class Funcion
                 Dim costopromedio, COSTOPROMEDIOMAESTRO As String
 
                 costopromedio = Round(COSTOPROMEDIONUEVO, 5)
-                costopromedio = costopromedio.Replace(".", "")
+                costopromedio = CDec(costopromedio).ToString(formato)
                 costopromedio = costopromedio.Replace(",", ".")
 
                 COSTOPROMEDIOMAESTRO = Round(COSTOPROMEDIOANTERIOR, 5)
-                COSTOPROMEDIOMAESTRO = COSTOPROMEDIOMAESTRO.Replace(".", "")
+                COSTOPROMEDIOMAESTRO = CDec(COSTOPROMEDIOMAESTRO).ToString(formato)
                 COSTOPROMEDIOMAESTRO = COSTOPROMEDIOMAESTRO.Replace(",", ".")
 
                 ser.Abrir(cnn)
@@ -109,7 +109,7 @@ Partial Public Class Funcion
                           "                           AND CD.CODPRODUCTO = " & CODPRODUCTO & " AND C.CODMONEDA = " & CODMONEDAAUX & " )" & vbCrLf & _
                           "       AND CODPRODUCTO = " & CODPRODUCTO & " " & vbCrLf & _
                           " DECLARE @CODCOMPRA  NUMERIC(18), @COTIZACION1 NUMERIC(18,5), @AUX NUMERIC(18,5), @COTI NUMERIC(18,5), @AUX1 NUMERIC(18,5) " & vbCrLf & _
-                          " SET @COTI = 5000 " & vbCrLf & _
+                          " SET @COTI = " & Str(COTIZACIONFECHA) & " " & vbCrLf & _
                           " DECLARE CURSORCOMPRAS CURSOR STATIC FOR " & vbCrLf & _
                           " SELECT C.CODCOMPRA, C.COTIZACION1  FROM COMPRAS C INNER JOIN COMPRASDETALLE CD ON CD.CODCOMPRA = C.CODCOMPRA " & vbCrLf & _
                           " WHERE C.FECHACOMPRA = CAST('" & FECHADOC & "' AS DATETIME) " & vbCrLf & _
@@ -164,6 +164,7 @@ Partial Public Class Funcion
             MsgBox("Error" & vbNewLine & ex.Message)
             Return False
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
 
@@ -264,7 +265,7 @@ Partial Public Class Funcion
                 CODORDENPRODUCCION = dtt.Rows(i)("CODORDENPRODUCCION")
 
                 Dim costo As String = COSTOOP
-                costo = costo.Replace(".", "")
+                costo = CDec(costo).ToString(formato)
                 costo = costo.Replace(",", ".")
 
                 ser.Abrir(cnn)

@@ -48,7 +48,7 @@ Partial Public Class Funcion
                 fechaDesde = dt.Rows(i).Item("FECHA")
 
                 'buscar costo promedio de produccion en su 1° ingresso, si es que ya esta en costopromedio buscare en la ultima  fecha
-                If Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", "CODPRODUCTO = " & codProducto & " AND FECHA <= CAST('" & fechaDesde & "' AS DATETIME) ---", "", "") = 0 Then
+                If Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", "CODPRODUCTO = " & codProducto & " AND FECHA < CAST('" & fechaDesde & "' AS DATETIME) ---", "", "") = 0 Then
                     CostoAnterior = CalcularCostoAnterior(codProducto, fechaDesde, 1, 1D)
                 Else
                     Dim fechaAnterior As String = Descripcion_Tabla("CONVERT(VARCHAR(10), MAX(FECHA), 103)", "COSTOPROMEDIO", "CODPRODUCTO = " & codProducto & " AND FECHA < CAST('" & fechaDesde & "' AS DATETIME) ---", "", 0)
@@ -71,7 +71,7 @@ Partial Public Class Funcion
                     Case < 0 : resul = CostoIngreso
                     Case > 0 : resul = Math.Round((((StockIngreso * CostoAnterior) + (stockAnterior * CostoIngreso)) / (StockIngreso + stockAnterior)), 5)
                 End Select
-                resul = resul.Replace(".", "")
+                resul = CDec(resul).ToString(formato)
                 resul = resul.Replace(",", ".")
 
                 'registro el costo en COSTOPROMEDIO
@@ -121,7 +121,7 @@ Partial Public Class Funcion
             ActualizarCostoPromedioIngresoProduccion = False
 
         Finally
-
+            ser.Cerrar(cnn)
         End Try
 
     End Function
@@ -171,7 +171,7 @@ Partial Public Class Funcion
 
                 codTransferencia = dt.Rows(i).Item("CODTRANSFERENCIA")
                 resulStr = CostoAnterior
-                resulStr = resulStr.Replace(".", "")
+                resulStr = CDec(resulStr).ToString(formato)
                 resulStr = resulStr.Replace(",", ".")
 
 

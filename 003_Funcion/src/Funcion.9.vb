@@ -140,7 +140,7 @@ Partial Public Class Funcion
                     If CODPRODUCTO = CODPOLLITO Then
                         COSTOPROMEDIO = dtPollo.Rows(fila).Item("COSTO")
                         valorCosto = COSTOPROMEDIO
-                        valorCosto = valorCosto.Replace(".", "")
+                        valorCosto = CDec(valorCosto).ToString(formato)
                         valorCosto = valorCosto.Replace(",", ".")
                         sql = ""
                         sql = "UPDATE PRODUCCIONPOLLO SET COSTOACTUAL = COSTOACTUAL + " & valorCosto & "WHERE CODPRODUCCION = " & CODPRODUCCION
@@ -176,7 +176,7 @@ Partial Public Class Funcion
                         If TOTALENTRADAFECHA <> 0.0 Then
                             COSTOPROMEDIO = Math.Round((CANTIDAD * COSTO) / TOTALENTRADAFECHA, 5)
                             valorCosto = COSTOPROMEDIO
-                            valorCosto = valorCosto.Replace(".", "")
+                            valorCosto = CDec(valorCosto).ToString(formato)
                             valorCosto = valorCosto.Replace(",", ".")
 
                             sql = ""
@@ -267,7 +267,7 @@ Partial Public Class Funcion
                         If TOTALENTRADAFECHA <> 0.0 Then
                             COSTOPROMEDIO = Math.Round((CANTIDAD * COSTO) / TOTALENTRADAFECHA, 5)
                             valorCosto = COSTOPROMEDIO
-                            valorCosto = valorCosto.Replace(".", "")
+                            valorCosto = CDec(valorCosto).ToString(formato)
                             valorCosto = valorCosto.Replace(",", ".")
 
                             sql = ""
@@ -322,7 +322,7 @@ Partial Public Class Funcion
                     End If
                 End If
                 nuevoValor = TOTALENTRADAFECHA
-                nuevoValor = nuevoValor.Replace(".", "")
+                nuevoValor = CDec(nuevoValor).ToString(formato)
                 nuevoValor = nuevoValor.Replace(",", ".")
 
                 sql = ""
@@ -342,7 +342,7 @@ Partial Public Class Funcion
             MsgBox("Error" & vbCrLf & ex.Message)
             exito = 0
         Finally
-
+            ser.Cerrar(cnn)
         End Try
 
         Return exito

@@ -80,7 +80,7 @@ Partial Public Class Funcion
         cnn = New SqlConnection
         cnn = ser.Abrir
         Dim cmd4 As SqlCommand = cnn.CreateCommand()
-        b = DateTime.Parse(Now, formato)
+        b = Now
         strFecha = b
         Dim tran As SqlTransaction
         tran = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "InsertarGlobal")
@@ -124,7 +124,9 @@ Partial Public Class Funcion
             Return dt
         Catch ex As Exception
             Console.WriteLine(ex.ToString)
-            Exit Function
+            Throw
+        Finally
+            ser.Cerrar(cnn)
         End Try
 
     End Function
@@ -332,6 +334,7 @@ Partial Public Class Funcion
             Dim da6 As New SqlDataAdapter(cmd7)
             da6.Fill(dt2)
         Catch ex As Exception
+            MsgBox("Error al recuperar los datos. Detalles:" & vbCrLf & ex.Message)
         Finally
             ser.Cerrar(cnn)
         End Try
@@ -350,13 +353,13 @@ Partial Public Class Funcion
             Try
                 dr.Read()
                 xxx = dr("Resultado")
-                If xxx <> "" Or xxx <> 0 Then
+                If xxx <> "" AndAlso xxx <> 0 Then
                     Return " Compras"
                 End If
             Catch
                 dr.Close()
             Finally
-
+                dr.Close()
 
             End Try
 
@@ -367,7 +370,7 @@ Partial Public Class Funcion
             Try
                 dr.Read()
                 xxx = dr("Resultado")
-                If xxx <> "" Or xxx <> 0 Then
+                If xxx <> "" AndAlso xxx <> 0 Then
                     Return " Ventas"
                 End If
             Catch
@@ -397,7 +400,7 @@ Partial Public Class Funcion
             cmd.Parameters.AddWithValue("@usuario", If(nombre_usuario, ""))
             cmd.Parameters.AddWithValue("@password", If(password, ""))
             cmd.Parameters.AddWithValue("@empresa", CStr(codigo_empresa))
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Finally
 

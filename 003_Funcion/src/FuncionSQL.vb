@@ -42,7 +42,7 @@ Partial Public Class Funcion
         Catch ex As Exception
             MsgBox("Error" & vbCrLf & ex.Message)
         Finally
-
+            ser.Cerrar(cnn)
         End Try
     End Function
     Public Function StockActual(ByVal EmpCodigo As Long, ByVal DesNumSucursal As String, ByVal HasNumSucursal As String, ByVal HastaFecha As String, ByVal DesCodBarraProducto As String) As Decimal
@@ -69,9 +69,10 @@ Partial Public Class Funcion
             End While
             Return VStockActual
         Catch ex As Exception
+            MsgBox("Error" & vbCrLf & ex.Message)
             Return 0
         Finally
-            dr.Close()
+            If dr IsNot Nothing Then dr.Close()
             cnn2.Close()
             ser.Cerrar(cnn2)
         End Try
@@ -97,7 +98,9 @@ Partial Public Class Funcion
                 ser.Cerrar(cnn)
             End Try
         Catch ex As Exception
-
+            MsgBox("Error" & vbCrLf & ex.Message)
+        Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
     Public Function Buscar_Where(ByVal nombre_campo_codigo As String, ByVal nombre_campo_numcodigo As String, ByVal nombre_campo_descripcion As String, ByVal nombre_tabla As String, ByVal sentencia_where As String, ByVal codigo_empresa As Long, Optional ByVal Orden As Integer = 0) As SqlClient.SqlDataReader
@@ -183,7 +186,9 @@ Partial Public Class Funcion
                 ser.Cerrar(cnn)
             End Try
         Catch ex As Exception
-
+            MsgBox("Error" & vbCrLf & ex.Message)
+        Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
     Public Function DecimalPrincipal(ByVal Codigo_Empresa As Long) As Boolean

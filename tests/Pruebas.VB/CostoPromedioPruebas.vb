@@ -66,6 +66,9 @@ Public Class CostoPromedioPruebas
         Assert.Equal({12000D, 12750D}, Costos("SELECT COSTOPROMEDIO FROM COMPRASDETALLE ORDER BY CODCOMPRA"))
         Assert.Equal({0D, 12000D}, Costos("SELECT COSTOPROMEDIOMAESTRO FROM COMPRASDETALLE ORDER BY CODCOMPRA"))
         Assert.Equal(12750D, CDec(Valor("SELECT COSTOPP FROM PRODUCTOS")))
+        ' Otra vez, con el costo ya grabado en la fecha de cada compra: los mismos costos.
+        Assert.True(f.ActualizarCostoPromedioCompra(1, 1, 0, 0, ""))
+        Assert.Equal({12000D, 12750D}, Costos("SELECT COSTOPROMEDIO FROM COSTOPROMEDIO ORDER BY FECHA"))
         Assert.Equal(0, d.Cantidad)
     End Sub
 
@@ -85,12 +88,12 @@ Public Class CostoPromedioPruebas
         Assert.True(f.ActualizarCostoPromedioCompra(1, 1, 0, 0, ""))
         Assert.Equal({12000D, 14000D}, Costos("SELECT COSTOPROMEDIO FROM COSTOPROMEDIO ORDER BY FECHA"))
 
-        ' Una compra del mismo día en otra moneda toma el costo por 5000 / su cotización.
+        ' Una compra del mismo día en otra moneda toma el costo por la cotización de la moneda del producto (1) / la suya.
         Base()
         Compra(1, "05/02/2026", 50, 12000)
         Compra(2, "05/02/2026", 10, 2, moneda:=2, cotizacion:=7000)
         Assert.True(f.ActualizarCostoPromedioCompra(1, 1, 0, 0, " AND C.CODMONEDA = 1"))
-        Assert.Equal({12000D, Math.Round(12000D * 5000 / 7000, 5)}, Costos("SELECT COSTOPROMEDIO FROM COMPRASDETALLE ORDER BY CODCOMPRA"))
+        Assert.Equal({12000D, Math.Round(12000D * 1 / 7000, 5)}, Costos("SELECT COSTOPROMEDIO FROM COMPRASDETALLE ORDER BY CODCOMPRA"))
     End Sub
 
     <Fact>
@@ -123,16 +126,18 @@ Public Class CostoPromedioPruebas
         Ajuste(2, "01/02/2026", 0, 4, 0)
         Costo("05/02/2026", 12000)
         Ajuste(3, "06/02/2026", 1, 10, 0)
+        Sql("INSERT INTO AJUSTE (CODAJUSTE, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, CODMONEDA, NUMAJUSTE, FECHAAJUSTE, TIPOAJUSTE, COTIZACION1) VALUES (4, 2, 1, 1, 1, 'A4', '20/06/2007', 1, 1)
+             INSERT INTO AJUSTEDETALLE (CODAJUSTE, CODPRODUCTO, CANTIDADAJUSTE, COSTOPROMEDIO) VALUES (4, 1, 5, 9500)")
 
-        ' Ajustes iniciales (hasta el 31/12/2007): su costo pasa al producto y al costo promedio.
+        ' Ajustes iniciales (hasta el 31/12/2007) de la empresa: su costo pasa al producto y al costo promedio.
         Assert.True(f.ActualizarCostoPromedioAjusteInicial(1, 1, 0, 0, ""))
         Assert.Equal(8000D, CDec(Valor("SELECT COSTOPP FROM PRODUCTOS")))
         Assert.Equal({8000D}, Costos("SELECT COSTOPROMEDIO FROM COSTOPROMEDIO WHERE FECHA = CAST('15/06/2007' AS DATETIME)"))
 
         ' Los demás toman el costo promedio hasta su fecha; el total es costo x cantidad.
         Assert.True(f.ActualizarCostoPromedioAjustePositivoNegativo(1, 1, 0, 0, ""))
-        Assert.Equal({8000D, 12000D}, Costos("SELECT COSTOPROMEDIO FROM AJUSTEDETALLE WHERE CODAJUSTE > 1 ORDER BY CODAJUSTE"))
-        Assert.Equal({32000D, 120000D}, Costos("SELECT TOTALCOSTOAJUSTE FROM AJUSTE WHERE CODAJUSTE > 1 ORDER BY CODAJUSTE"))
+        Assert.Equal({8000D, 12000D}, Costos("SELECT COSTOPROMEDIO FROM AJUSTEDETALLE WHERE CODAJUSTE IN (2, 3) ORDER BY CODAJUSTE"))
+        Assert.Equal({32000D, 120000D}, Costos("SELECT TOTALCOSTOAJUSTE FROM AJUSTE WHERE CODAJUSTE IN (2, 3) ORDER BY CODAJUSTE"))
 
         ' Un ajuste de una producción de pollos toma el costo de esa producción.
         Sql("INSERT INTO PRODUCCIONPOLLO (CODPRODUCCION, CODEMPRESA, CODSUCURSAL, CODMONEDA, FECHAINICIO, COTIZACION1) VALUES (1, 1, 1, 1, '06/02/2026', 1)
@@ -140,6 +145,10 @@ Public Class CostoPromedioPruebas
         Assert.True(f.ActualizarCostoPromedioAjustes(1, "", 0))
         Assert.Equal(13000D, CDec(Valor("SELECT COSTOPROMEDIO FROM AJUSTEDETALLE WHERE CODAJUSTE = 3")))
         Assert.Equal(130000D, CDec(Valor("SELECT TOTALCOSTOAJUSTE FROM AJUSTE WHERE CODAJUSTE = 3")))
+        ' Un ajuste en dólares de una producción en guaraníes: 14000 x 1 / 7000.
+        Sql("UPDATE AJUSTE SET CODMONEDA = 2, COTIZACION1 = 7000 WHERE CODAJUSTE = 3 UPDATE PRODUCCIONPOLLODETALLE SET COSTO = 14000")
+        Assert.True(f.ActualizarCostoPromedioAjustes(1, "", 0))
+        Assert.Equal(2D, CDec(Valor("SELECT COSTOPROMEDIO FROM AJUSTEDETALLE WHERE CODAJUSTE = 3")))
 
         Assert.True(f.EliminarCostoPromedio(1, " AND FECHA > CAST('01/01/2026' AS DATETIME)"))
         Assert.Equal({8000D}, Costos("SELECT COSTOPROMEDIO FROM COSTOPROMEDIO"))
@@ -222,7 +231,14 @@ Public Class CostoPromedioPruebas
              INSERT INTO TRANFERENCIA (CODTRANSFERENCIA, CODEMPRESA, CODCOMPROBANTE, NUMTRANSFERENCIA, FECHATRANSFERENCIA) VALUES (1, 1, 42, 5, '01/01/2025')
              INSERT INTO TRANFERENCIA (CODTRANSFERENCIA, CODEMPRESA, CODCOMPROBANTE, NUMTRANSFERENCIA, FECHATRANSFERENCIA) VALUES (2, 1, 43, 6, '01/01/2025')")
 
-        Assert.True(f.InsertarTransferenciasPorNegativos(1, 1, 2, 43, "01/02/2026", "03/02/2026", 1, "1", "1", 1, 1, "127.0.0.1", 0, 0, 10))
+        ' Con una cultura que escribe el decimal con punto, las cantidades no cambian.
+        Dim cultura = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Try
+            Assert.True(f.InsertarTransferenciasPorNegativos(1, 1, 2, 43, "01/02/2026", "03/02/2026", 1, "1", "1", 1, 1, "127.0.0.1", 0, 0, 10))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cultura
+        End Try
 
         ' El número sigue al último del comprobante 42 (5); el 6 ya está tomado. Cada día con
         ' negativos en el destino tiene su transferencia, con una línea por producto en falta.
@@ -283,6 +299,8 @@ Public Class CostoPromedioPruebas
         Assert.Equal(4000D, CDec(Valor("SELECT COSTO FROM PRODUCCIONMATADEROINGRESO WHERE CODTRANSFERENCIA = 1")))
 
         ' 100 x 10 + 950 x 4000 = 3.801.000 repartido por precio: 80 % a la pechuga, 20 % a las alas.
+        ' Una producción posterior todavía sin salidas no cambia nada.
+        Sql("INSERT INTO PRODUCCIONMATADERO (CODPRODUCCION, CODEMPRESA, CODSUCURSAL, CODMONEDA, NUMPRODUCCION, FECHAPRODUCCION, COTIZACION1) VALUES (2, 1, 1, 1, 2, '11/02/2026', 1)")
         Assert.True(f.ActualizarCostoPromedioMatadero(1, 1, "", 10, 11))
         Assert.Equal({6081.6D, 1520.4D}, Costos("SELECT COSTO FROM PRODUCCIONMATADEROSALIDA ORDER BY CODPRODUCTO"))
         Assert.Equal({6081.6D, 1520.4D}, Costos("SELECT COSTOPP FROM PRODUCTOS WHERE CODPRODUCTO IN (20, 21) ORDER BY CODPRODUCTO"))

@@ -140,6 +140,10 @@ Public Class FuncionPruebas
             Dim sistema As Long = Valor("SELECT CODSISTEMAS FROM SISTEMAS")
             Assert.True(f.InsertarModulo(7, sistema, "FACTURAR", 5, 1))
             Assert.True(f.ModulosExiste(7, sistema, 1))
+            ' Los permisos se cambian solo en el módulo de la empresa.
+            Sql("INSERT INTO MODULOS (CODMODULO, CODSISTEMAS, CODEMPRESA, DESMODULO, USUARIO) VALUES (7, " & sistema & ", 2, 'FACTURAR', 5)")
+            Assert.True(f.ModificarModulos(7, sistema, 5, 1, 0, 0, 0, 0, 0, 0, 0, 0, 1))
+            Assert.Equal({1D}, Sql("SELECT CODEMPRESA FROM MODULOS WHERE [SELECT] = 1").Select(Function(v) CDec(v)))
             Assert.Equal(0, d.Cantidad)
         Sql("UPDATE SISTEMAS SET FECHAACTUALIZACION = '15/11/2026 10:30'")
         Using dr = f.FechaSistema(sistema, 1)
@@ -208,10 +212,15 @@ Public Class FuncionPruebas
              INSERT INTO COMPRAS (CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, CODMONEDA, NUMCOMPRA, FECHACOMPRA, COTIZACION1) VALUES (2, 1, 1, 2, 1, 'C2', '10/03/2026', 1)
              INSERT INTO COMPRASDETALLE (CODCOMPRA, CODPRODUCTO, CANTIDADCOMPRA, COSTOUNITARIO) VALUES (2, 1, 10, 1300)")
         Assert.Equal(1150D, f.CostoPromedio(1, "31/12/2026", 1, 0))
+        ' Sin cotización de la moneda del producto hasta la compra: el costo queda como está.
+        Sql("UPDATE COTIZACION SET FECHAMOVIMIENTO = '01/06/2026' WHERE CODMONEDA = 1")
+        Assert.Equal(1150D, f.CostoPromedio(1, "31/12/2026", 1, 0))
 
         ' 10 en stock al costo de cierre de 9000: la venta de 4 (04/03) sale a ese costo antes de la compra de 10 a 12000 (06/03).
         Maestros()
+        ' El producto también está en la sucursal 2: cada movimiento cuenta una vez.
         Sql("UPDATE PRODUCTOSUCURSAL SET STOCKINICIAL = 10, COSTOPPALCIERRE = 9000
+             INSERT INTO PRODUCTOSUCURSAL (CODPRODUCTO, CODSUCURSAL, CANTIDAD, STOCKINICIAL, ULTIMOINVENTARIO, COSTOPPALCIERRE) VALUES (1, 2, 0, 10, '01/01/2026', 9000)
              INSERT INTO VENTAS (CODVENTA, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, NUMVENTA, FECHAVENTA, ESTADO) VALUES (1, 1, 1, 2, 'V1', '04/03/2026', 0)
              INSERT INTO VENTASDETALLE (CODVENTA, CODPRODUCTO, CANTIDADVENTA) VALUES (1, 1, 4)
              INSERT INTO COMPRAS (CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, CODMONEDA, NUMCOMPRA, FECHACOMPRA, COTIZACION1) VALUES (1, 1, 1, 2, 1, 'C1', '06/03/2026', 1)
