@@ -266,7 +266,7 @@ Public Class EnvioCorreo
 #Region "remision electronica"
 
 
-    Public Function eviarcorreoRemisionElecronica(ByVal CDC As String) As String
+    Public Function enviarcorreoRemisionElectronica(ByVal CDC As String) As String
 
         Dim final As String
 

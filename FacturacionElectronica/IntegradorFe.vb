@@ -13,7 +13,7 @@ Public Class IntegradorFe
     Public MovimientoRemision As String
     Public funcion As Funcion.Funcion
 
-    Dim apixd As ApiService2
+    Dim apiService As ApiService2
     Dim intervaloentresesiones As Integer
     Dim intervaloentrefacturas As Integer
     Dim cts As CancellationTokenSource
@@ -32,7 +32,7 @@ Public Class IntegradorFe
             MovimientoFactura = "Factura"
             MovimientoNotaCredito = "NotaCredito"
             MovimientoRemision = "NotaRemision"
-            apixd = New ApiService2()
+            apiService = New ApiService2()
             intervaloentrefacturas = funcion.obtenerIntervalo()
             Me.intervaloentresesiones = intervaloentresesiones
         Catch ex As Exception
@@ -90,8 +90,8 @@ Public Class IntegradorFe
         Task.Run(Async Sub()
                      Try
                          Await ProcesoConsulta(cts.Token)
-                         ' cerarcotador touches a label, so it is queued on the UI thread.
-                         Me.BeginInvoke(Sub() cerarcotador())
+                         ' cerarcontador touches a label, so it is queued on the UI thread.
+                         Me.BeginInvoke(Sub() cerarcontador())
                      Catch ex As OperationCanceledException
                          MessageBox.Show("El proceso fue cancelado.")
                      Catch ex As Exception
@@ -102,7 +102,7 @@ Public Class IntegradorFe
                      End Try
                  End Sub)
     End Sub
-    Public Sub cerarcotador()
+    Public Sub cerarcontador()
         'colocar el texto del label
         lblcontador.Text = intervaloentresesiones & " Segundos"
         ' Uses the database server's clock. The statement has no WHERE, so every row gets the
@@ -153,7 +153,7 @@ Public Class IntegradorFe
                 tipoDeComprobante = ds.Rows(i).Item("TIPOCOMPROBANTE")
                 nroComprobante = ds.Rows(i).Item("CODGIO")
                 cdc = ds.Rows(i).Item("CDC")
-                Dim respuesta As String = Await apixd.consultarComprobantes(tipoDeComprobante, nroComprobante, cdc)
+                Dim respuesta As String = Await apiService.consultarComprobantes(tipoDeComprobante, nroComprobante, cdc)
                 Me.BeginInvoke(Sub() AgregarTextoLogConsulta(respuesta))
             Next
         End If

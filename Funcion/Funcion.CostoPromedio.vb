@@ -327,27 +327,27 @@ Partial Public Class Funcion
     End Function
     Public Function validacion_rango_informe_por_COD(ByRef textbox_rango_desde As Windows.Forms.TextBox, ByRef textbox_rango_hasta As Windows.Forms.TextBox) As String
         Dim fuc_ As Funcion = New Funcion
-        Dim cant_ceros As String = "0"
+        Dim c_mensaje As String = "0"
         If textbox_rango_desde.Text.Trim.Length <> 0 And textbox_rango_hasta.Text.Trim.Length <> 0 Then
             If IsNumeric(textbox_rango_desde.Tag) = True And IsNumeric(textbox_rango_hasta.Tag) = True Then
                 If Val(textbox_rango_desde.Tag) > Val(textbox_rango_hasta.Tag) Then
-                    cant_ceros = "El Hasta no puede ser menor al desde. Favor Verifique...."
+                    c_mensaje = "El Hasta no puede ser menor al desde. Favor Verifique...."
 
                     textbox_rango_hasta.Text = ""
                     textbox_rango_hasta.Focus()
-                    Return cant_ceros
+                    Return c_mensaje
                 End If
             End If
         End If
-        Return cant_ceros
+        Return c_mensaje
     End Function
     Public Function codigo_rango(ByRef textbox_rango As Windows.Forms.TextBox, ByVal nombre_campo_codigo As String, ByVal nombre_tabla As String, ByVal nombre_campo_numcodigo As String, ByVal codigo_empresa As String) As String
         Dim fuc_ As Funcion = New Funcion
-        Dim cant_ceros As String = "0"
+        Dim c_mensaje As String = "0"
         If Not textbox_rango.Text.Trim = "" Then
             textbox_rango.Tag = fuc_.Descripcion_Tabla(nombre_campo_codigo, nombre_tabla, nombre_campo_numcodigo, textbox_rango.Text, codigo_empresa)
         End If
-        Return cant_ceros
+        Return c_mensaje
     End Function
 #End Region
     Public Function TraeImporte(ByVal nombre_campo As String, ByVal nombre_tabla As String, ByVal campo_buscado As String, ByVal variable_ingresada As String, ByVal codigo_empresa As String) As Decimal

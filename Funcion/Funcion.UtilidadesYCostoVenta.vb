@@ -239,18 +239,18 @@ Partial Public Class Funcion
         Return MiCadena.Trim
     End Function
     Public Function MakeTableMIVA(ByRef mIva As DataTable) As DataTable
-        Dim ee As Boolean
+        Dim sinColumnas As Boolean
         Try
             If mIva.Columns.Count > 0 Then
-                ee = False
+                sinColumnas = False
             Else
-                ee = True
+                sinColumnas = True
             End If
         Catch ex As Exception
-            ee = True
+            sinColumnas = True
         End Try
 
-        If ee Then
+        If sinColumnas Then
 
 
             mIva = New DataTable("IVA")
@@ -365,7 +365,7 @@ Partial Public Class Funcion
     Public Function ActualizarCostoVenta(codUsuario As Long, codEmpresa As Long, ByVal condiciones As String, CODPOLLITO As Long, CODPOLLO As Long) As Boolean
         Dim Datatable As New DataTable("PRODUCTOS")
         Dim Contador As Integer
-        Dim Costoceo As String
+        Dim costoTexto As String
         Dim PRECIOVENTA, CostoAnterior, cantidad, actualizar As Decimal
         Try
             sql = ""
@@ -396,7 +396,7 @@ Partial Public Class Funcion
                 CostoAnterior = 0
                 actualizar = 0
                 PRECIOVENTA = 0
-                Costoceo = "0"
+                costoTexto = "0"
 
                 If Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", "CODPRODUCTO = " & Datatable.Rows(Contador).Item("PRODUCTO") & " AND FECHA <= CAST('" & Datatable.Rows(Contador).Item("FECHA") & "' AS DATETIME) ---", "", "") = 0 Then
                     CostoAnterior = CalcularCostoAnterior(Datatable.Rows(Contador).Item("PRODUCTO"), Datatable.Rows(Contador).Item("FECHA"), 1, 1)
@@ -408,24 +408,24 @@ Partial Public Class Funcion
 
                 If CostoAnterior <> 0 Then
                     'Expresamos el costo como cadena
-                    Costoceo = CStr(CostoAnterior)
-                    Costoceo = CDec(Costoceo).ToString(formato)
-                    Costoceo = Costoceo.Replace(",", ".")
+                    costoTexto = CStr(CostoAnterior)
+                    costoTexto = CDec(costoTexto).ToString(formato)
+                    costoTexto = costoTexto.Replace(",", ".")
 
                     ser.Abrir(cnn)
                     cmd.Connection = cnn
 
                     'ACTUALIZAMOS LAS VENTAS POSTERIORES
-                    sql = " UPDATE VENTASDETALLE SET COSTOPROMEDIO = " & Costoceo & ", " &
-                    " COSTOULTIMO = " & Costoceo & " " &
+                    sql = " UPDATE VENTASDETALLE SET COSTOPROMEDIO = " & costoTexto & ", " &
+                    " COSTOULTIMO = " & costoTexto & " " &
                     " WHERE CODPRODUCTO = " & Datatable.Rows(Contador).Item("PRODUCTO") &
                     " AND CODVENTA IN (SELECT CODVENTA FROM VENTAS WHERE FECHAVENTA = CAST('" & Datatable.Rows(Contador).Item("FECHA") & "' AS DATETIME)) "
                     cmd.CommandText = sql
                     cmd.ExecuteNonQuery()
 
                     'ACTUALIZAMOS LAS TRANSFERENCIAS POSTERIORES
-                    sql = " UPDATE TRANSFERENCIASDETALLE SET COSTOPROMEDIO = " & Costoceo & ", " &
-                    " COSTOULTIMO = " & Costoceo & " " &
+                    sql = " UPDATE TRANSFERENCIASDETALLE SET COSTOPROMEDIO = " & costoTexto & ", " &
+                    " COSTOULTIMO = " & costoTexto & " " &
                     " WHERE CODPRODUCTO = " & Datatable.Rows(Contador).Item("PRODUCTO") &
                     " AND CODTRANSFERENCIA IN (SELECT CODTRANSFERENCIA FROM TRANFERENCIA WHERE FECHATRANSFERENCIA = CAST('" & Datatable.Rows(Contador).Item("FECHA") & "' AS DATETIME)) "
                     cmd.CommandText = sql
@@ -437,24 +437,24 @@ Partial Public Class Funcion
                     Dim ultimaFecha As String = Descripcion_Tabla("CONVERT(VARCHAR(10), MIN(FECHA), 103)", "COSTOPROMEDIO", "CODPRODUCTO = " & Datatable.Rows(Contador).Item("PRODUCTO") & " AND FECHA >= CAST('" & Datatable.Rows(Contador).Item("FECHA") & "' AS DATETIME) ---", "", 0)
                     CostoAnterior = Descripcion_Tabla("''), (COSTOPROMEDIO", "COSTOPROMEDIO", "CODPRODUCTO = " & Datatable.Rows(Contador).Item("PRODUCTO") & " AND FECHA = CAST('" & ultimaFecha & "' AS DATETIME) ---", "", 0)
                     'Expresamos el costo como cadena
-                    Costoceo = CStr(CostoAnterior)
-                    Costoceo = CDec(Costoceo).ToString(formato)
-                    Costoceo = Costoceo.Replace(",", ".")
+                    costoTexto = CStr(CostoAnterior)
+                    costoTexto = CDec(costoTexto).ToString(formato)
+                    costoTexto = costoTexto.Replace(",", ".")
 
                     ser.Abrir(cnn)
                     cmd.Connection = cnn
 
                     'ACTUALIZAMOS LAS VENTAS POSTERIORES
-                    sql = " UPDATE VENTASDETALLE SET COSTOPROMEDIO = " & Costoceo & ", " &
-                    " COSTOULTIMO = " & Costoceo & " " &
+                    sql = " UPDATE VENTASDETALLE SET COSTOPROMEDIO = " & costoTexto & ", " &
+                    " COSTOULTIMO = " & costoTexto & " " &
                     " WHERE CODPRODUCTO = " & Datatable.Rows(Contador).Item("PRODUCTO") &
                     " AND CODVENTA IN (SELECT CODVENTA FROM VENTAS WHERE FECHAVENTA = CAST('" & Datatable.Rows(Contador).Item("FECHA") & "' AS DATETIME)) "
                     cmd.CommandText = sql
                     cmd.ExecuteNonQuery()
 
                     'ACTUALIZAMOS LAS TRANSFERENCIAS POSTERIORES
-                    sql = " UPDATE TRANSFERENCIASDETALLE SET COSTOPROMEDIO = " & Costoceo & ", " &
-                    " COSTOULTIMO = " & Costoceo & " " &
+                    sql = " UPDATE TRANSFERENCIASDETALLE SET COSTOPROMEDIO = " & costoTexto & ", " &
+                    " COSTOULTIMO = " & costoTexto & " " &
                     " WHERE CODPRODUCTO = " & Datatable.Rows(Contador).Item("PRODUCTO") &
                     " AND CODTRANSFERENCIA IN (SELECT CODTRANSFERENCIA FROM TRANFERENCIA WHERE FECHATRANSFERENCIA = CAST('" & Datatable.Rows(Contador).Item("FECHA") & "' AS DATETIME)) "
                     cmd.CommandText = sql

@@ -195,12 +195,12 @@ Partial Public Class Funcion
         Me.sql = "SELECT CODVENTA FROM VENTAS V WHERE CODEMPRESA = " & codEmpresa & condicion
 
         Try
-            Dim dsVentas As SqlClient.SqlDataAdapter
+            Dim daVentas As SqlClient.SqlDataAdapter
             Dim dtVentas As DataTable
             dtVentas = New DataTable
 
-            dsVentas = New SqlClient.SqlDataAdapter(Me.sql, Me.cnn)
-            dsVentas.Fill(dtVentas)
+            daVentas = New SqlClient.SqlDataAdapter(Me.sql, Me.cnn)
+            daVentas.Fill(dtVentas)
             Return dtVentas
         Catch ex As Exception
             MsgBox("Error al recuperar las ventas.", vbInformation)

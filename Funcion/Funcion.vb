@@ -349,11 +349,11 @@ Partial Public Class Funcion
             sql = "select isnull(COM.CODconCOMPRA, 0) AS Resultado from concompras com where " & " com.codempresa = " & Codigo_De_Empresa & " AND com.CODASIENTO = " & Codigo_De_Asiento & ""
             cmd = New SqlCommand(sql, cnn)
             dr = cmd.ExecuteReader
-            Dim xxx As String
+            Dim resultado As String
             Try
                 dr.Read()
-                xxx = dr("Resultado")
-                If xxx <> "" AndAlso xxx <> 0 Then
+                resultado = dr("Resultado")
+                If resultado <> "" AndAlso resultado <> 0 Then
                     Return " Compras"
                 End If
             Catch
@@ -369,8 +369,8 @@ Partial Public Class Funcion
             dr = cmd.ExecuteReader
             Try
                 dr.Read()
-                xxx = dr("Resultado")
-                If xxx <> "" AndAlso xxx <> 0 Then
+                resultado = dr("Resultado")
+                If resultado <> "" AndAlso resultado <> 0 Then
                     Return " Ventas"
                 End If
             Catch

@@ -133,14 +133,14 @@ namespace RetrievierDalnolixFe
             {
                 p = "UPDATE REMISIONDE SET ESTADOSET = 'APROBADO', ID_OPERACION = " + operationid.ToString() + ", ENCOLADO = 0, MENSAJESET = NULL, XML_FIRMADO = '" + sqlTexto(xml) + "',numerolote = '" + operationid.ToString() + "' WHERE CODREMISION = " + codigo.ToString();
                 funcion.ExecuteNonQuery(p);
-                return System.Environment.NewLine + enviocorreo.eviarcorreoRemisionElecronica(cdc);
+                return System.Environment.NewLine + enviocorreo.enviarcorreoRemisionElectronica(cdc);
             }
             else if (tipocomprobante.Equals("NOTAENTREGA"))
             {
                 p = "UPDATE VENTASENTREGADE SET ESTADOSET = 'APROBADO', ID_OPERACION = " + operationid.ToString() + ", ENCOLADO = 0, MENSAJESET = NULL, XML_FIRMADO = '" + sqlTexto(xml) + "',numerolote = '" + operationid.ToString() + "' WHERE CODENTREGA = " + codigo.ToString();
                 funcion.ExecuteNonQuery(p);
                 // Delivery notes use the same e-mail method as remissions.
-                return System.Environment.NewLine + enviocorreo.eviarcorreoRemisionElecronica(cdc);
+                return System.Environment.NewLine + enviocorreo.enviarcorreoRemisionElectronica(cdc);
             }
             else {
                 return "";            

@@ -49,7 +49,7 @@ Public Class EnvioCorreoPruebas
 
         Assert.Contains("Correo Enviado Correctamente!!", envio.enviarcorreoVentas(CdcFactura))
         Assert.Contains("Correo Enviado Correctamente!!", envio.enviarcorreoDevolucion(CdcNotaCredito))
-        Assert.Contains("Correo Enviado Correctamente!!", envio.eviarcorreoRemisionElecronica(CdcNotaEntrega))
+        Assert.Contains("Correo Enviado Correctamente!!", envio.enviarcorreoRemisionElectronica(CdcNotaEntrega))
 
         Dim recibidos = Correos()
         Assert.Equal(3, recibidos.Count)
