@@ -91,15 +91,15 @@ Public Class EnvioCorreo
         Dim Inf As New Informes
         Dim sist As New Funcion.Sistema
         ' Single quotes in the CDC are doubled so it stays inside the SQL string literal.
-        Dim codComprobante As Int64 = sentFunction.Validar_Tabla("CODVENTA", "VENTASDE", "CDC = '" & Replace(cdc, "'", "''") & "' ---", cdc, 1)
-        Dim codCliente As Int64 = sentFunction.Validar_Tabla("CODCLIENTE", "VENTAS", "CODVENTA", codComprobante, 1)
+        Dim codComprobante As Int64 = sentFunction.Validar_Tabla("CODVENTA", "VENTASDE", "CDC = '" & Replace(cdc, "'", "''") & "' ---", cdc, codempresa)
+        Dim codCliente As Int64 = sentFunction.Validar_Tabla("CODCLIENTE", "VENTAS", "CODVENTA", codComprobante, codempresa)
 
 
         ' If any lookup here fails, the error is logged and returned, and no mail is sent.
         Try
             Dim codsucursal As String = sentFunction.ExecuteScalar("SELECT CODSUCURSAL FROM VENTAS WHERE CODVENTA = " & codComprobante)
             Dim desSucursal As String = sentFunction.ExecuteScalar("SELECT DESSUCURSAL FROM SUCURSAL WHERE CODSUCURSAL = " & codsucursal)
-            Dim datosset = Inf.ImpfacturaautoimpresorDE(sist.AppPath & "\DsBalance.xsd", codempresa, empresadescripcion, codsucursal, desSucursal, codComprobante, 2, "", "", "", CInt("1"), "")
+            Dim datosset = Inf.ImpfacturaautoimpresorDE(sist.AppPath & "\DsBalance.xsd", codempresa, empresadescripcion, codsucursal, desSucursal, codComprobante, 2, "", "", "", 1, "")
             ' Overrides the value in the first header row before binding. The row must exist, and
             ' SetDataSource must come after this so the report sees the change.
             datosset.Tables("Cabecera").Rows(0).Item("Campo40") = "1"
@@ -115,7 +115,7 @@ Public Class EnvioCorreo
 
         Dim correo As New Correo
         Dim files As New List(Of String)
-        Dim xml As String = sentFunction.Descripcion_Tabla("XML_FIRMADO", "VENTASDE", "CDC = '" & Replace(cdc, "'", "''") & "' ----", cdc, 1)
+        Dim xml As String = sentFunction.Descripcion_Tabla("XML_FIRMADO", "VENTASDE", "CDC = '" & Replace(cdc, "'", "''") & "' ----", cdc, codempresa)
         ' In this method the PDF is attached before the XML. The other two methods attach the XML
         ' first.
         Dim kude As String = ExportarReporteRD(reporte)
@@ -137,7 +137,7 @@ Public Class EnvioCorreo
         correo.Adjuntos = files.ToArray
         ' ISNULL turns a null surname or first name into an empty string. A null NOMBRE gives the
         ' surname followed by a space.
-        correo.Body = BODYCORREO(sentFunction.Descripcion_Tabla("ISNULL(RTRIM(APELLIDO),'') + ' ' + ISNULL(RTRIM(NOMBRE),'') ", "CLIENTES", "CODCLIENTE", codCliente, 1), cdc, "Factura Electrónica")
+        correo.Body = BODYCORREO(sentFunction.Descripcion_Tabla("ISNULL(RTRIM(APELLIDO),'') + ' ' + ISNULL(RTRIM(NOMBRE),'') ", "CLIENTES", "CODCLIENTE", codCliente, codempresa), cdc, "Factura Electrónica")
         correo.Destinatario = correos
         correo.Asunto = $"Se ha emitido el comprobante con cdc {cdc}"
         ' Enviar reports a failed send in its returned text; msjerror receives the sender's log lines.
@@ -212,20 +212,20 @@ Public Class EnvioCorreo
 
         sentFunction.escribirenarchivo("ya instancio el rpt en correodevolucion", "JsonLogsito.txt")
 
-        Dim codigodevolucion As Int64 = sentFunction.Validar_Tabla("CODDEVOLUCION", "DEVOLUCIONDE", "CDC = '" & Replace(cdc, "'", "''") & "' ---", cdc, 1)
+        Dim codigodevolucion As Int64 = sentFunction.Validar_Tabla("CODDEVOLUCION", "DEVOLUCIONDE", "CDC = '" & Replace(cdc, "'", "''") & "' ---", cdc, codempresa)
         ' The return code is compared as a quoted string here, unlike CODVENTA in the sales
         ' method.
-        Dim codventa As Int64 = sentFunction.Validar_Tabla("CODCOMPROBANTE", "DEVOLUCION", "CODDEVOLUCION = '" & codigodevolucion & "' ---", cdc, 1)
+        Dim codventa As Int64 = sentFunction.Validar_Tabla("CODCOMPROBANTE", "DEVOLUCION", "CODDEVOLUCION = '" & codigodevolucion & "' ---", cdc, codempresa)
 
-        Dim codcliente As Int64 = sentFunction.Validar_Tabla("CODCLIENTE", "DEVOLUCION", "CODDEVOLUCION = '" & codigodevolucion & "' ---", cdc, 1)
+        Dim codcliente As Int64 = sentFunction.Validar_Tabla("CODCLIENTE", "DEVOLUCION", "CODDEVOLUCION = '" & codigodevolucion & "' ---", cdc, codempresa)
         Dim codsucursal As String = sentFunction.ExecuteScalar("SELECT CODSUCURSAL FROM VENTAS WHERE CODVENTA = " & codventa)
         Dim desSucursal As String = sentFunction.ExecuteScalar("SELECT DESSUCURSAL FROM SUCURSAL WHERE CODSUCURSAL = " & codsucursal)
 
-        reporte.SetDataSource(Inf.ImpDevolucionNvoFormatoAUT_2022(sist.AppPath & "\DsBalance.xsd", 1, empresadescripcion, codsucursal, desSucursal, codigodevolucion, 2, "", codventa, "", "", "", "", "", 0, 0))
+        reporte.SetDataSource(Inf.ImpDevolucionNvoFormatoAUT_2022(sist.AppPath & "\DsBalance.xsd", codempresa, empresadescripcion, codsucursal, desSucursal, codigodevolucion, 2, "", codventa, "", "", "", "", "", 0, 0))
         sentFunction.escribirenarchivo("ya cargo el rpt en correodevolucion", "JsonLogsito.txt")
 
         Dim files As New List(Of String)
-        Dim xml As String = sentFunction.Descripcion_Tabla("XML_FIRMADO", "DEVOLUCIONDE", "CDC = '" & Replace(cdc, "'", "''") & "' ----", cdc, 1)
+        Dim xml As String = sentFunction.Descripcion_Tabla("XML_FIRMADO", "DEVOLUCIONDE", "CDC = '" & Replace(cdc, "'", "''") & "' ----", cdc, codempresa)
 
         ' Both attachments are written to disk before the address check. An early return leaves
         ' them on disk.
@@ -250,7 +250,7 @@ Public Class EnvioCorreo
         correo.BCC = {emailerconfi.BCC}
         correo.CC = {emailerconfi.CC}
         correo.Adjuntos = files.ToArray
-        correo.Body = BODYCORREO(sentFunction.Descripcion_Tabla("ISNULL(RTRIM(APELLIDO),'') + ' ' + ISNULL(RTRIM(NOMBRE),'') ", "CLIENTES", "CODCLIENTE", codcliente, 1), cdc, "Nota de Crédito Electrónica")
+        correo.Body = BODYCORREO(sentFunction.Descripcion_Tabla("ISNULL(RTRIM(APELLIDO),'') + ' ' + ISNULL(RTRIM(NOMBRE),'') ", "CLIENTES", "CODCLIENTE", codcliente, codempresa), cdc, "Nota de Crédito Electrónica")
         correo.Destinatario = correos
         correo.Asunto = $"Se ha emitido el comprobante con cdc {cdc}"
         ' Unlike the sales method, this call passes no log string, so the sender's log lines are
@@ -326,11 +326,11 @@ VDE.CDC ='" & Replace(CDC, "'", "''") & "'").Rows(0)
         ' The client code comes from the sale linked to the delivery, not from the delivery
         ' itself.
         Dim codCliente As String = dtrecuperado.Item("CODCLIENTE")
-        reporte.SetDataSource(Inf.ImpEntregaMercaderiaElectronico(sist.AppPath & "\DsBalance.xsd", 1, numRemision, 0, codventa))
+        reporte.SetDataSource(Inf.ImpEntregaMercaderiaElectronico(sist.AppPath & "\DsBalance.xsd", codempresa, numRemision, 0, codventa))
 
 
         Dim files As New List(Of String)
-        Dim xml As String = sentFunction.Descripcion_Tabla("XML_FIRMADO", "VENTASENTREGADE", "CDC = '" & Replace(CDC, "'", "''") & "' ----", CDC, 1)
+        Dim xml As String = sentFunction.Descripcion_Tabla("XML_FIRMADO", "VENTASENTREGADE", "CDC = '" & Replace(CDC, "'", "''") & "' ----", CDC, codempresa)
 
         Dim archivoXml As String = NombreArchivoXml(CDC)
         IO.File.WriteAllText(archivoXml, xml)
@@ -347,7 +347,7 @@ VDE.CDC ='" & Replace(CDC, "'", "''") & "'").Rows(0)
         correo.BCC = {emailerconfi.BCC}
         correo.CC = {emailerconfi.CC}
         correo.Adjuntos = files.ToArray
-        correo.Body = BODYCORREO(sentFunction.Descripcion_Tabla("ISNULL(RTRIM(APELLIDO),'') + ' ' + ISNULL(RTRIM(NOMBRE),'') ", "CLIENTES", "CODCLIENTE", codCliente, 1), CDC, "Nota de Remisión Electrónica")
+        correo.Body = BODYCORREO(sentFunction.Descripcion_Tabla("ISNULL(RTRIM(APELLIDO),'') + ' ' + ISNULL(RTRIM(NOMBRE),'') ", "CLIENTES", "CODCLIENTE", codCliente, codempresa), CDC, "Nota de Remisión Electrónica")
         correo.Destinatario = correos
         correo.Asunto = $"Se ha emitido el comprobante con cdc {CDC}"
         texto &= vbCrLf & correo.Enviar(emailerconfi, True)

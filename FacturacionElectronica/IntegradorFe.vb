@@ -120,8 +120,7 @@ Public Class IntegradorFe
         Dim fechaservidor As String = funcion.ExecuteScalar("SELECT CAST(GETDATE() AS DATETIME)")
         Dim texto As String = "<<<<<<--- Inicio del Proceso de Consulta de Comprobantes (" & fechaservidor & ")--->>>>>>"
         AgregarTextoLogConsulta(texto)
-        Dim ds As New DataTable
-        ds = recuperarComprobantesPendientesDeRespuesta()
+        Dim ds As DataTable = recuperarComprobantesPendientesDeRespuesta()
         Dim cancelada As Boolean = False
 
         ' A failed or empty fetch skips the loop, but the batch is still logged as concluded.

@@ -167,7 +167,6 @@ Partial Public Class Funcion
     End Function
 
     Public Function Sucursal(ByVal empresa As Long) As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir()
 
         sql = ""
@@ -182,7 +181,6 @@ Partial Public Class Funcion
     End Function
 
     Public Function Predeterminado(ByVal campo_Cod As String, ByVal campo_Num As String, ByVal campo_Des As String, ByVal nombre_tabla As String, ByVal valor_empresa As Long, Optional ByVal Nombre_Campo_Prioridad As String = "PRIORIDAD") As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir()
 
         da = New SqlDataAdapter
@@ -271,7 +269,6 @@ Partial Public Class Funcion
     'Este recorre una de las tablas principales segun la busqueda que se le pida ademas de la empresa, puedo devolver cualquier campo, para la empresa no existe,
     Public Function DsRecorrerTabla(ByVal nombre_campo_devuelto As String, ByVal nombre_tabla As String, ByVal campo_buscado As String, ByVal variable_buscada As String, ByVal codigo_empresa As Long) As DataSet
 
-        cnn = New SqlConnection
         cnn = ser.Abrir()
         da = New SqlDataAdapter
 
@@ -385,7 +382,6 @@ Partial Public Class Funcion
 #Region "Tablas Dependientes"
 
     Public Function Moneda_Predeterminada(ByVal codigo_empresa As Long) As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir()
 
         sql = ""
@@ -406,7 +402,6 @@ Partial Public Class Funcion
     End Function
 
     Public Function Moneda_Cotizacion(ByVal codigo_empresa As Long, ByVal codigo_moneda As Long, Optional ByVal fecha As String = "no hay") As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir()
         If fecha = "no hay" Then
 

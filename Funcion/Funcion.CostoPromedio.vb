@@ -326,7 +326,6 @@ Partial Public Class Funcion
         End Select
     End Function
     Public Function validacion_rango_informe_por_COD(ByRef textbox_rango_desde As Windows.Forms.TextBox, ByRef textbox_rango_hasta As Windows.Forms.TextBox) As String
-        Dim fuc_ As Funcion = New Funcion
         Dim c_mensaje As String = "0"
         If textbox_rango_desde.Text.Trim.Length <> 0 And textbox_rango_hasta.Text.Trim.Length <> 0 Then
             If IsNumeric(textbox_rango_desde.Tag) = True And IsNumeric(textbox_rango_hasta.Tag) = True Then

@@ -99,7 +99,6 @@ Partial Public Class Funcion
     Public Function InsertarSistemas(ByVal Codigo_De_Usuario As Long, ByVal Codigo_De_Empresa As Long, ByVal Num_Sistemas As String, ByVal Descripcion_De_Sistemas As String) As Boolean
 
         ser = New BD.ABD
-        cnn = New SqlConnection
         cnn = ser.Abrir() '' Abre la conexion        
         Dim CodigoMaximo As Long = MaximoMas1("CODSISTEMAS", "SISTEMAS", cnn)
         If CodigoMaximo = 0 Then CodigoMaximo = 1  '' Genera el Maximo codigo de Sistemas + 1
@@ -179,7 +178,6 @@ Partial Public Class Funcion
     Public Function InsertarModulo(ByVal Codigo_De_Modulo As Long, ByVal Codigo_De_Sistemas As Long, ByVal Descripcion_De_Modulo As String, ByVal Codigo_De_Usuario As Long, ByVal Codigo_De_Empresa As Long) As Boolean
 
         ser = New BD.ABD
-        cnn = New SqlConnection
         cnn = ser.Abrir() '' Abre la conexion 
         Dim cmd As SqlCommand = cnn.CreateCommand
         '' Comienza la transacción
@@ -224,7 +222,6 @@ Partial Public Class Funcion
                                      ByVal ModInsert As Integer, ByVal ModUpdate As Integer, ByVal ModDelete As Integer, ByVal ModPrint As Integer, ByVal ModVencidas As Integer, ByVal ModLimiteCredito As Integer, ByVal ModDesc As Integer, ByVal ModAnular As Integer, _
                                      ByVal Codigo_De_Empresa As Long) As Boolean
 
-        cnn = New SqlConnection
         cnn = ser.Abrir() '' Abre la conexion 
         Dim cmd As SqlCommand = cnn.CreateCommand
         b = Now
@@ -310,7 +307,6 @@ Partial Public Class Funcion
     Public Function validacion_rango_informe(ByRef textbox_rango_desde As TextBox, ByRef textbox_rango_hasta As TextBox) As String
 
 
-        Dim E_funcion As New Funcion
 
         Dim c_mensaje As String = "0"
 
@@ -339,7 +335,6 @@ Partial Public Class Funcion
 #Region "  CALCULA PRECIO SEGUN COTIZACION "
     Public Function calcular_precio(ByVal ultimo_costo_articulo As String, ByVal codigo_de_moneda_del_articulo As Long, ByVal moneda_seleccionada_para_informe As Long, ByVal codigo_empresa As String) As Decimal
 
-        Dim E_funcion As New Funcion
 
         ser = New BD.ABD
         cnn = ser.Abrir()

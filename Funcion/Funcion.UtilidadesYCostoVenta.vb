@@ -254,8 +254,6 @@ Partial Public Class Funcion
 
 
             mIva = New DataTable("IVA")
-
-            mIva = New DataTable("IVA")
             Dim Codigo As DataColumn = New DataColumn("Codigo", GetType(Int32))
             mIva.Columns.Add(Codigo)
 

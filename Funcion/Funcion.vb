@@ -77,7 +77,6 @@ Partial Public Class Funcion
         End If
     End Function
     Public Function Insertar(ByVal String_Global As String) As Boolean
-        cnn = New SqlConnection
         cnn = ser.Abrir
         Dim cmd4 As SqlCommand = cnn.CreateCommand()
         b = Now
@@ -323,7 +322,6 @@ Partial Public Class Funcion
     End Function
 
     Public Function recuperarPendientes(ByVal where As String) As DataTable
-        cnn = New SqlConnection
         cnn = ser.Abrir
         Dim cmd7 As SqlCommand = cnn.CreateCommand()
         Dim dt2 As New DataTable

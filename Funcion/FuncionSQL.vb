@@ -2,7 +2,6 @@ Imports System.Windows.Forms
 
 Partial Public Class Funcion
     Public Function validacion_rango_informe(ByRef textbox_rango_desde As Control, ByRef textbox_rango_hasta As Control) As String
-        Dim f As New Funcion
         validacion_rango_informe = "0"
         If textbox_rango_desde.Text.Trim.Length <> 0 And textbox_rango_hasta.Text.Trim.Length <> 0 Then
             If IsNumeric(textbox_rango_desde.Text) And IsNumeric(textbox_rango_hasta.Text) Then
@@ -21,7 +20,6 @@ Partial Public Class Funcion
         End If
     End Function
     Function calcular_precio_moneda_principal(ByVal ultimo_costo_articulo As String, ByVal codigo_de_moneda_del_articulo As Long, ByVal codigo_empresa As String) As Decimal
-        Dim f As New Funcion
         ser = New BD.ABD
         cnn = ser.Abrir
         sql = " SELECT @PCOSTO *  (SELECT ISNULL(FACTORVENTA,0) FROM COTIZACION WHERE CODMONEDA = " & codigo_de_moneda_del_articulo & "  AND FECHAMOVIMIENTO = (SELECT MAX(FECHAMOVIMIENTO) FROM COTIZACION WHERE CODMONEDA = " & codigo_de_moneda_del_articulo & ")) AS PRECIO "
@@ -47,8 +45,7 @@ Partial Public Class Funcion
     End Function
     Public Function StockActual(ByVal EmpCodigo As Long, ByVal DesNumSucursal As String, ByVal HasNumSucursal As String, ByVal HastaFecha As String, ByVal DesCodBarraProducto As String) As Decimal
         ser = New BD.ABD
-        Dim cnn2 As New SqlClient.SqlConnection
-        cnn2 = ser.Abrir
+        Dim cnn2 As SqlClient.SqlConnection = ser.Abrir
         sql = ""
         sql = "DECLARE @HASTA DATETIME, @DESPRODUCTO VARCHAR(25), @HASPRODUCTO VARCHAR(25), @DESSUCURSAL VARCHAR(5), @HASSUCURSAL VARCHAR(5), @empre numeric(9) " & "SET @EMPRE  = " & EmpCodigo & " " & "SET @HASTA  = @PHASTA " & "SET @DESPRODUCTO = @PDESPRODUCTO " & "SET @HASPRODUCTO = @PDESPRODUCTO " & "SET @DESSUCURSAL = @PDESSUCURSAL " & "SET @HASSUCURSAL = @PHASSUCURSAL " & "SELECT PS.CODSUCURSAL, PS.CODPRODUCTO, PS.STOCKINICIAL, PS.ULTIMOINVENTARIO, PS.CANTIDAD, RTRIM(S.NUMSUCURSAL) AS NUMSUCURSAL, RTRIM(S.DESSUCURSAL) AS DESSUCURSAL, RTRIM(P.CODIGOBARRA) AS CODIGOBARRA, RTRIM(P.DESPRODUCTO) AS DESPRODUCTO, isnull((select sum(CD.CANTIDADCOMPRA) from COMPRASDETALLE cd, COMPRAS C where C.codempresa = @empre and C.codcompra = cd.codcompra AND p.codproducto = cd.codproducto AND P.CODPRODUCTO = PS.CODPRODUCTO AND PS.CODSUCURSAL = C.CODSUCURSAL  AND CAST(CONVERT(CHAR(10), C.FECHACOMPRA, 103) AS DATETIME) >= CAST(CONVERT(CHAR(10), PS.ULTIMOINVENTARIO, 103) AS DATETIME)  AND CAST(CONVERT(CHAR(10), C.FECHACOMPRA, 103) AS DATETIME) <= (CAST(@HASTA AS DATETIME))), 0) as cantidadcom, isnull((select sum(VD.CANTIDADVENTA) from VENTASDETALLE Vd, VENTAS V where (V.ESTADO = 0 OR V.ESTADO = 9) and V.codempresa = @empre and V.codventa = Vd.codventa AND p.codproducto = vd.codproducto AND P.CODPRODUCTO = PS.CODPRODUCTO AND PS.CODSUCURSAL = v.CODSUCURSAL  AND CAST(CONVERT(CHAR(10), v.FECHAVENTA,103) AS DATETIME) >= CAST(CONVERT(CHAR(10),PS.ULTIMOINVENTARIO,103) AS DATETIME) AND CAST(CONVERT(CHAR(10), v.fechaventa,103) AS DATETIME) <= (CAST(@HASTA AS DATETIME))), 0) as cantidadven, isnull((select sum(AD.CANTIDADAJUSTE) from AJUSTEDETALLE Ad, AJUSTE A where A.TIPOAJUSTE = 1 and A.codempresa = @empre and A.codajuste = Ad.codajuste AND p.codproducto = ad.codproducto AND P.CODPRODUCTO = PS.CODPRODUCTO AND PS.CODSUCURSAL = a.CODSUCURSAL  AND CAST(CONVERT(CHAR(10), a.FECHAAJUSTE,103) AS DATETIME) >= CAST(CONVERT(CHAR(10),PS.ULTIMOINVENTARIO, 103) AS DATETIME) AND CAST(CONVERT(CHAR(10), a.fechaajuste,103) AS DATETIME) <= (CAST(@HASTA AS DATETIME))), 0) as cantidadmas, isnull((select sum(AD.CANTIDADAJUSTE) from AJUSTEDETALLE Ad, AJUSTE A where A.TIPOAJUSTE = 0 and A.codempresa = @empre and A.codajuste = Ad.codajuste AND p.codproducto = ad.codproducto AND P.CODPRODUCTO = PS.CODPRODUCTO AND PS.CODSUCURSAL = a.CODSUCURSAL  AND CAST(CONVERT(CHAR(10), a.FECHAAJUSTE,103) AS DATETIME) >= CAST(CONVERT(CHAR(10),PS.ULTIMOINVENTARIO, 103) AS DATETIME) AND CAST(CONVERT(CHAR(10), a.fechaajuste,103) AS DATETIME) <= (CAST(@HASTA AS DATETIME))), 0) as cantidadmenos, isnull((select sum(DD.CANTIDADDEVUELTA) from DEVOLUCIONDETALLE Dd, DEVOLUCION D where D.codempresa = @empre and D.coddevolucion = dd.coddevolucion AND p.codproducto = dd.codproducto AND P.CODPRODUCTO = PS.CODPRODUCTO AND PS.CODSUCURSAL = D.CODSUCURSAL  AND CAST(CONVERT(CHAR(10), D.FECHADEVOLUCION,103) AS DATETIME) >= CAST(CONVERT(CHAR(10),PS.ULTIMOINVENTARIO, 103) AS DATETIME) AND CAST(CONVERT(CHAR(10), D.fechadevolucion, 103) AS DATETIME) <= (CAST(@HASTA AS DATETIME))), 0) as cantidaddev FROM PRODUCTOSUCURSAL PS, SUCURSAL S, PRODUCTOS P " & "WHERE PS.CODSUCURSAL = S.CODSUCURSAL AND  P.CODPRODUCTO = PS.CODPRODUCTO AND S.NUMSUCURSAL BETWEEN @DESSUCURSAL AND @HASSUCURSAL AND P.CODIGOBARRA BETWEEN @DESPRODUCTO AND @HASPRODUCTO" & " order by s.numsucursal, p.codigobarra"
         Try
