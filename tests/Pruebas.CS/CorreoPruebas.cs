@@ -52,7 +52,7 @@ namespace Pruebas
         }
 
         [Fact]
-        public void E1_EnviarEntregaDireccionesAdjuntosEImagenes()
+        public void EnviarEntregaDireccionesAdjuntosEImagenes()
         {
             var png = Path.Combine(Path.GetTempPath(), "logo.png");
             using (var bmp = new Bitmap(4, 4)) bmp.Save(png, ImageFormat.Png);
@@ -83,7 +83,7 @@ namespace Pruebas
         }
 
         [Fact]
-        public void E1_EnviarSinLogTambienEnviaYBorraLosAdjuntos()
+        public void EnviarSinLogTambienEnviaYBorraLosAdjuntos()
         {
             var adjunto = Archivo("nota.pdf", "kude");
             var correo = new Correo { Destinatario = "juan@cliente.com.py", CC = new[] { "" }, BCC = new[] { "" }, Asunto = "Nota", Body = "<p>Nota</p>", Adjuntos = new[] { adjunto } };
@@ -95,7 +95,7 @@ namespace Pruebas
         }
 
         [Fact]
-        public void E1_SinEliminarAdjuntosLosArchivosQuedanYSinAdjuntosTambienSeEnvia()
+        public void SinEliminarAdjuntosLosArchivosQuedanYSinAdjuntosTambienSeEnvia()
         {
             var adjunto = Archivo("queda.pdf", "kude");
             var correo = new Correo { Destinatario = "juan@cliente.com.py", Asunto = "Queda", Body = "<p>Queda</p>", Adjuntos = new[] { adjunto } };
@@ -110,7 +110,7 @@ namespace Pruebas
         }
 
         [Fact]
-        public void E1_UnEnvioFallidoOUnaConfiguracionNulaSeInforman()
+        public void UnEnvioFallidoOUnaConfiguracionNulaSeInforman()
         {
             var adjunto = Archivo("fallido.pdf", "kude");
             var correo = new Correo { Destinatario = "juan@cliente.com.py", Asunto = "X", Body = "x", Adjuntos = new[] { adjunto } };
@@ -123,7 +123,7 @@ namespace Pruebas
         }
 
         [Fact]
-        public void E2_EnviarAsyncPideElAcuseDeReciboCuandoSeLoPide()
+        public void EnviarAsyncPideElAcuseDeReciboCuandoSeLoPide()
         {
             var adjunto = Archivo("acuse.pdf", "kude");
             var registro = new Registro();

@@ -56,7 +56,7 @@ Public Class CostoPromedioPruebas
     End Function
 
     <Fact>
-    Public Sub F9_CompraRecalculaElCostoPromedio()
+    Public Sub CompraRecalculaElCostoPromedio()
         Base()
         Compra(1, "05/02/2026", 50, 12000)
         Compra(2, "10/02/2026", 30, 14000)
@@ -73,7 +73,7 @@ Public Class CostoPromedioPruebas
     End Sub
 
     <Fact>
-    Public Sub F9_StockNegativoPrimerCostoYOtraMoneda()
+    Public Sub StockNegativoPrimerCostoYOtraMoneda()
         ' Primer costo: sin costo anterior ni compra, el stock inicial entra a costo 0.
         Base(100)
         Compra(1, "05/02/2026", 50, 12000)
@@ -97,7 +97,7 @@ Public Class CostoPromedioPruebas
     End Sub
 
     <Fact>
-    Public Sub F10_ElCostoSeCopiaAVentasDevolucionesYTransferencias()
+    Public Sub ElCostoSeCopiaAVentasDevolucionesYTransferencias()
         Base()
         Costo("05/02/2026", 12000)
         Costo("10/02/2026", 12750)
@@ -120,7 +120,7 @@ Public Class CostoPromedioPruebas
     End Sub
 
     <Fact>
-    Public Sub F11_CostoDeLosAjustes()
+    Public Sub CostoDeLosAjustes()
         Base()
         Ajuste(1, "15/06/2007", 1, 100, 8000)
         Ajuste(2, "01/02/2026", 0, 4, 0)
@@ -169,7 +169,7 @@ Public Class CostoPromedioPruebas
     End Sub
 
     <Fact>
-    Public Sub F12_OrdenesEIngresosDeProduccion()
+    Public Sub OrdenesEIngresosDeProduccion()
         For Each derivado In {"", "DERIVADO"}
             Base()
             Produccion(derivado)
@@ -198,7 +198,7 @@ Public Class CostoPromedioPruebas
     End Sub
 
     <Fact>
-    Public Sub F12_UnIngresoConStockNegativoAvisaYTomaSuCosto()
+    Public Sub UnIngresoConStockNegativoAvisaYTomaSuCosto()
         Base()
         Produccion("")
         Venta(1, "02/02/2026", 5)
@@ -216,7 +216,7 @@ Public Class CostoPromedioPruebas
     End Function
 
     <Fact>
-    Public Sub F14_TransferenciasPorNegativosCubrenCadaDia()
+    Public Sub TransferenciasPorNegativosCubrenCadaDia()
         Base(100)
         Sql("UPDATE PRODUCTOS SET CUENTAMERCADERIA = 10
              INSERT INTO PRODUCTOS (CODPRODUCTO, CODEMPRESA, CODMONEDA, CODIGOBARRA, DESPRODUCTO, ACTUALIZARSTOCK, CUENTAMERCADERIA) VALUES (2, 1, 1, '7840002', 'AZUCAR', 1, 10)
@@ -248,7 +248,7 @@ Public Class CostoPromedioPruebas
     End Sub
 
     <Fact>
-    Public Sub F14_TransferenciasPorProduccionDelMatadero()
+    Public Sub TransferenciasPorProduccionDelMatadero()
         Base()
         Sql("UPDATE PRODUCTOS SET CUENTAMERCADERIA = 10
              INSERT INTO TRANFERENCIA (CODTRANSFERENCIA, CODEMPRESA, CODCOMPROBANTE, NUMTRANSFERENCIA, FECHATRANSFERENCIA) VALUES (2, 1, 44, 8, '01/01/2025')
@@ -265,7 +265,7 @@ Public Class CostoPromedioPruebas
     End Sub
 
     <Fact>
-    Public Sub F13_CostosDePollosYDelMatadero()
+    Public Sub CostosDePollosYDelMatadero()
         Base()
         ' Pollitos (10), pollos (11), alimento (12); del matadero salen pechuga (20) y alas (21).
         Sql("INSERT INTO PRODUCTOS (CODPRODUCTO, CODEMPRESA, CODMONEDA, DESPRODUCTO, ACTUALIZARSTOCK) VALUES (10, 1, 1, 'POLLITO', 1)

@@ -16,7 +16,7 @@ Public Class EnvioCorreoPruebas
     End Function
 
     <Fact>
-    Public Sub R1_ExportarEscribeElArchivoDelReporte()
+    Public Sub ExportarEscribeElArchivoDelReporte()
         CargarComprobantes()
         Dim envio As New EnvioCorreo
         Dim datos = New SentInformes.Informes().ImpfacturaautoimpresorDE(New Funcion.Sistema().DLLPath & "\DsBalance.xsd", "1", "EMPRESA S.A.", "1", "CASA CENTRAL", 1, 2, "", "", "", 1, "")
@@ -41,7 +41,7 @@ Public Class EnvioCorreoPruebas
     End Sub
 
     <Fact>
-    Public Sub P3_ElKudeDeCadaComprobanteLlevaSuEncabezadoYSusLineas()
+    Public Sub ElKudeDeCadaComprobanteLlevaSuEncabezadoYSusLineas()
         CargarComprobantes()
         Array.ForEach(Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "Reporte_*.pdf"), AddressOf File.Delete)
         Sql("UPDATE VENTASDE SET XML_FIRMADO = '<rDE>factura</rDE>' UPDATE DEVOLUCIONDE SET XML_FIRMADO = '<rDE>nota</rDE>' UPDATE VENTASENTREGADE SET XML_FIRMADO = '<rDE>entrega</rDE>'")
@@ -75,7 +75,7 @@ Public Class EnvioCorreoPruebas
     End Sub
 
     <Fact>
-    Public Sub P3_SinCorreoValidoElClienteRecibeEnLaDireccionDelRemitente()
+    Public Sub SinCorreoValidoElClienteRecibeEnLaDireccionDelRemitente()
         CargarComprobantes()
         Sql("UPDATE CLIENTES SET EMAIL = 'juan@cliente.example', EMAIL2 = NULL")
         Dim envio As New EnvioCorreo

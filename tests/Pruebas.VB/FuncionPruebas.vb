@@ -48,7 +48,7 @@ Public Class FuncionPruebas
     End Sub
 
     <Fact>
-    Public Sub F1_EjecutaSql()
+    Public Sub EjecutaSql()
         Maestros()
             Assert.Equal(1, f.ExecuteNonQuery("UPDATE PRODUCTOS SET DESPRODUCTO = 'YERBA' WHERE CODPRODUCTO = 1"))
             Assert.Equal("YERBA", f.ExecuteScalar("SELECT DESPRODUCTO FROM PRODUCTOS WHERE CODPRODUCTO = 1"))
@@ -67,14 +67,14 @@ Public Class FuncionPruebas
     End Sub
 
     <Fact>
-    Public Sub F1_ElIntervaloSaleDeElriVo()
+    Public Sub ElIntervaloSaleDeElriVo()
         Dim xml As New Xml.XmlDocument
         xml.Load(Path.Combine(New Funcion.Sistema().DLLPath, "ElriVo.xml"))
         Assert.Equal(CInt(xml.SelectSingleNode("configuration/Usuario/add[@key='INTERVALO']/@value").Value), f.obtenerIntervalo())
     End Sub
 
     <Fact>
-    Public Sub F2_BuscaValores()
+    Public Sub BuscaValores()
         Maestros()
         Sql("UPDATE EMPRESA SET RUCCONTRIBUYENTE = '80012345-6' WHERE CODEMPRESA = 1")
         Assert.Equal("YERBA MATE", f.Descripcion_Tabla("DESPRODUCTO", "PRODUCTOS", "CODIGOBARRA", "7840001", 1))
@@ -88,7 +88,7 @@ Public Class FuncionPruebas
     End Sub
 
     <Fact>
-    Public Sub F3_ListasParaPantallas()
+    Public Sub ListasParaPantallas()
         Maestros()
         Assert.Equal({"001 CASA CENTRAL", "002 DEPOSITO"}, f.Sucursal(1).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("Nombre")))
         Assert.Equal("EMPRESA", f.Empresa().Tables(0).Rows(0)("NOMBRE"))
@@ -104,7 +104,7 @@ Public Class FuncionPruebas
     End Sub
 
     <Fact>
-    Public Sub F4_MonedasYCotizaciones()
+    Public Sub MonedasYCotizaciones()
         Maestros()
         Assert.Equal("GUARANIES", f.Moneda_Predeterminada(1).Tables(0).Rows(0)("DESMONEDA"))
         Dim cot = f.Moneda_Cotizacion(1, 1, "05/12/2026").Tables(0).Rows(0)
@@ -117,7 +117,7 @@ Public Class FuncionPruebas
     End Sub
 
     <Fact>
-    Public Sub F5_PeriodoContable()
+    Public Sub PeriodoContable()
         Vaciar("CONPARAMETRO")
         Sql("INSERT INTO CONPARAMETRO (CODEMPRESA, INICIO, FIN) VALUES (1, '01/01/2026', '31/12/2026')")
         Assert.Equal(#1/1/2026#, CDate(f.Periodo_Fecha_Inicio(1)))
@@ -127,7 +127,7 @@ Public Class FuncionPruebas
     End Sub
 
     <Fact>
-    Public Sub F6_UsuariosSistemasYPermisos()
+    Public Sub UsuariosSistemasYPermisos()
         Vaciar("USUARIO", "SISTEMAS", "MODULOS", "MODULOUSUARIO")
         Sql("INSERT INTO USUARIO (CODUSUARIO, CODEMPRESA, DESUSUARIO, PASSUSUARIO, NIVELCUENTA) VALUES (5, 1, 'ANA', 'clave', 1)")
         Using dr = f.usuario("ANA", "clave", 1)
@@ -158,7 +158,7 @@ Public Class FuncionPruebas
     End Sub
 
     <Fact>
-    Public Sub F7_StockDeUnProductoAUnaFecha()
+    Public Sub StockDeUnProductoAUnaFecha()
         Maestros()
         Movimientos()
         ' 100 iniciales + 50 comprados - 30 vendidos + 7 - 2 ajustados + 4 devueltos; la venta anulada no cuenta.
@@ -173,7 +173,7 @@ Public Class FuncionPruebas
     End Sub
 
     <Fact>
-    Public Sub F8_CostoPromedioSinGrabar()
+    Public Sub CostoPromedioSinGrabar()
         Maestros()
         Sql("UPDATE PRODUCTOSUCURSAL SET COSTOPPALCIERRE = 9000
              INSERT INTO COMPRAS (CODCOMPRA, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, CODMONEDA, NUMCOMPRA, FECHACOMPRA, COTIZACION1) VALUES (1, 1, 1, 2, 1, 'C1', '05/02/2026', 1)
@@ -201,7 +201,7 @@ Public Class FuncionPruebas
     End Sub
 
     <Fact>
-    Public Sub F8_CostoPromedioSigueLosMovimientosPorFecha()
+    Public Sub CostoPromedioSigueLosMovimientosPorFecha()
         ' Sin stock: compras de 10 a 1000 (05/03) y de 10 a 1300 (10/03), y una venta de 5 (15/03).
         Maestros()
         Sql("UPDATE PRODUCTOSUCURSAL SET STOCKINICIAL = 0
@@ -230,7 +230,7 @@ Public Class FuncionPruebas
     End Sub
 
     <Fact>
-    Public Sub F17_FiltrosDeInformes()
+    Public Sub FiltrosDeInformes()
         Maestros()
         Dim desde As New TextBox With {.Text = "9"}
         Dim hasta As New TextBox With {.Text = "10"}
@@ -254,7 +254,7 @@ Public Class FuncionPruebas
     End Sub
 
     <Fact>
-    Public Sub F18_SueldosScriptYArchivos()
+    Public Sub SueldosScriptYArchivos()
         Vaciar("SUELDOCONFIG")
         Sql("INSERT INTO SUELDOCONFIG (CODEMPRESA, DIASLABORALES, MOVI7) VALUES (1, 26, 3)")
         Dim sueldo = f.Sueldo(1).Rows(0)
@@ -279,7 +279,7 @@ Public Class FuncionPruebas
     End Sub
 
     <Fact>
-    Public Sub F15_AyudasDeFacturacionElectronica()
+    Public Sub AyudasDeFacturacionElectronica()
         CargarComprobantes()
         Maestros()
         Dim pendientes = f.obtenercomprobantespendientesderespuesta()
@@ -298,7 +298,7 @@ Public Class FuncionPruebas
     End Sub
 
     <Fact>
-    Public Sub F16_FechasNumerosYTexto()
+    Public Sub FechasNumerosYTexto()
         Assert.Equal("CIENTO VEINTE Y TRES MIL CUATROCIENTOS CINCUENTA Y SEIS ", Funcion.Funcion.NumeroaLetras(123456))
         Assert.Equal("UN MIL QUINIENTOS CON 50/100", Funcion.Funcion.NumeroaLetras(1500.5D))
         Assert.Equal("Setiembre", f.textomes(9))
@@ -310,7 +310,7 @@ Public Class FuncionPruebas
     End Sub
 
     <Fact>
-    Public Sub F19_RutasDelSistema()
+    Public Sub RutasDelSistema()
         Dim s As New Funcion.Sistema
         Assert.Equal("Funcion.dll", s.DLLName())
         Assert.Equal(AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar), s.DLLPath())

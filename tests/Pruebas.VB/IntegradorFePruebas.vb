@@ -50,7 +50,7 @@ Public Class IntegradorFePruebas
     End Function
 
     <Fact>
-    Public Sub P1_LaVentanaMuestraElIntervaloDelAppConfig()
+    Public Sub LaVentanaMuestraElIntervaloDelAppConfig()
         Using ventana = Program.CrearVentana()
             ventana.Show()
             Application.DoEvents()
@@ -62,7 +62,7 @@ Public Class IntegradorFePruebas
     End Sub
 
     <Fact>
-    Public Sub P2_ElLoteRegistraLaRespuestaDeCadaComprobante()
+    Public Sub ElLoteRegistraLaRespuestaDeCadaComprobante()
         CargarComprobantes()
         Sql("UPDATE ACTUALIZADORESTADOSET SET ULTIMAEJECUCION = NULL")
         Documentos("{" & Respuesta(CdcFactura, "VERIFICADO", 77) & "," & Respuesta(CdcNotaCredito, "RECHAZADO", 78) & "," & Respuesta(CdcRemision, "EN PROCESO", 79) & "}")
@@ -95,7 +95,7 @@ Public Class IntegradorFePruebas
     End Sub
 
     <Fact>
-    Public Sub P3_LaNotaDeCreditoYLaNotaDeEntregaAprobadasSeEnvianConSusAdjuntos()
+    Public Sub LaNotaDeCreditoYLaNotaDeEntregaAprobadasSeEnvianConSusAdjuntos()
         CargarComprobantes()
         Sql("UPDATE VENTASDE SET ENCOLADO = 0 UPDATE REMISIONDE SET ENCOLADO = 0")
         Documentos("{" & Respuesta(CdcNotaCredito, "VERIFICADO", 80) & "," & Respuesta(CdcNotaEntrega, "VERIFICADO", 81) & "}")
@@ -114,7 +114,7 @@ Public Class IntegradorFePruebas
     End Sub
 
     <Fact>
-    Public Sub P4_LaCuentaRegresivaBajaYCadaIntervaloCorreUnLote()
+    Public Sub LaCuentaRegresivaBajaYCadaIntervaloCorreUnLote()
         CargarComprobantes()
         Documentos("{}")
         Using ventana = Abrir(3)
@@ -135,7 +135,7 @@ Public Class IntegradorFePruebas
     End Sub
 
     <Fact>
-    Public Sub P5_DetenerCancelaElLoteEntreComprobantesYReiniciaLaCuenta()
+    Public Sub DetenerCancelaElLoteEntreComprobantesYReiniciaLaCuenta()
         CargarComprobantes()
         ' Un archivo de documentos grande hace que cada consulta tarde, y el lote dure unos segundos.
         Documentos("{" & String.Join(",", Enumerable.Range(1, 20000).Select(Function(i) Respuesta("Y" & i, "EN PROCESO", i))) & "}")
@@ -159,7 +159,7 @@ Public Class IntegradorFePruebas
     End Sub
 
     <Fact>
-    Public Sub P6_CadaBotonLimpiarVaciaSuLog()
+    Public Sub CadaBotonLimpiarVaciaSuLog()
         Using ventana = Abrir(60)
             Control(Of TextBox)(ventana, "LOGENVIO").Text = "envio"
             Control(Of TextBox)(ventana, "LOGCONSULTA").Text = "consulta"
